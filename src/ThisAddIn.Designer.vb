@@ -1,0 +1,2 @@
+Partial Class ThisAddIn
+End Class
