@@ -20,7 +20,7 @@ Partial Public NotInheritable Class ThisAddIn
         ' moved back to server time. With addhours 5, a last sync at 14:00 asks for meetings
         ' changed after 09:00.
         start_date = start_date.AddHours(-addhours)
-        Dim start_date_format As String = Format(start_date, "yyyy-MM-dd HH:mm:ss")
+        Dim start_date_format As String = Strings.Format(start_date, "yyyy-MM-dd HH:mm:ss")
         ' This is a form-encoded body, not JSON. Clause 1 is the only filter and the structure "1"
         ' refers to it. Only page 1, with at most 100 meetings, is requested.
         Dim inputjson As String = "data[search][modelClassName]=Meeting&data[search][searchAttributeData][clauses][1][attributeName]=modifiedDateTime&data[search][searchAttributeData][clauses][1][operatorType]=greaterThan&data[search][searchAttributeData][clauses][1][value]=" & start_date_format & "&data[search][searchAttributeData][structure]=1&data[pagination][page]=1&data[pagination][pageSize]=100"

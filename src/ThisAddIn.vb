@@ -6,6 +6,40 @@ Imports Newtonsoft.Json
 
 Partial Public Class ThisAddIn
 
+    ''' <summary>The add-in's window: settings, the sync buttons and the status line Label8.</summary>
+    Public frm2 As Form2
+
+    Private Sub ThisAddIn_Startup(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Startup
+        GlobalVariables.mavincrmAccounts = CreateObject("Scripting.Dictionary")
+        GlobalVariables.mavincrmOppertunities = CreateObject("Scripting.Dictionary")
+        GlobalVariables.login_credentials(GlobalVariables.session_id, GlobalVariables.token)
+        GlobalVariables.getdatetimeserver()
+        GlobalVariables.mavincrm_accounts(GlobalVariables.mavincrmAccounts)
+        GlobalVariables.mavincrm_oppertunities(GlobalVariables.mavincrmOppertunities)
+        ListCategoryIDs()
+        frm2 = New Form2()
+        ' With no server saved, login_credentials has opened the settings window already.
+        If My.Settings.ServerUrl <> "" Then frm2.Show()
+    End Sub
+
+    ''' <summary>
+    ''' True when the CRM server at the saved URL answers at all, even with an error status; False
+    ''' when it cannot be reached.
+    ''' </summary>
+    Public Shared Function CheckForInternetConnection() As Boolean
+        Try
+            Dim request As HttpWebRequest = CType(WebRequest.Create(My.Settings.ServerUrl), HttpWebRequest)
+            request.Timeout = 10000
+            request.GetResponse().Close()
+            Return True
+        Catch ex As WebException When ex.Response IsNot Nothing
+            ex.Response.Close()
+            Return True
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
     Sub Acess_category_contacts(ByVal session_id As String, ByRef token As String)
 
         Dim oApp As Microsoft.Office.Interop.Outlook._Application = New Microsoft.Office.Interop.Outlook.Application()

@@ -1,0 +1,61 @@
+''' <summary>
+''' The add-in's window: the CRM server's URL and account, saved only once they log in, and the
+''' buttons that sync contacts, calendar items and tasks both ways.
+''' </summary>
+Public Class Form2
+
+    Private Sub Form2_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        TextBox1.Text = My.Settings.ServerUrl
+        TextBox2.Text = My.Settings.UserName
+        TextBox3.Text = My.Settings.Password
+    End Sub
+
+    Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
+        ' The user name and password go in, and come back as the session id and token.
+        Dim sessionid As Object = TextBox2.Text
+        Dim token As Object = TextBox3.Text
+        If GlobalVariables.login_credentials_verify(sessionid, token, TextBox1.Text) = 1 Then
+            My.Settings.ServerUrl = TextBox1.Text
+            My.Settings.UserName = TextBox2.Text
+            My.Settings.Password = TextBox3.Text
+            My.Settings.Save()
+            GlobalVariables.session_id = sessionid
+            GlobalVariables.token = token
+            GlobalVariables.getdatetimeserver()
+            GlobalVariables.mavincrm_accounts(GlobalVariables.mavincrmAccounts)
+            GlobalVariables.mavincrm_oppertunities(GlobalVariables.mavincrmOppertunities)
+        End If
+    End Sub
+
+    ' Each sync pushes Outlook's items (only the category's when CheckBox1 is ticked), pulls the
+    ' CRM's changes, creates what Outlook lacks, then stamps its own last-sync time.
+    Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
+        Dim addIn As ThisAddIn = Globals.ThisAddIn
+        Dim session_id As String = GlobalVariables.session_id, token As String = GlobalVariables.token
+        If CheckBox1.Checked Then addIn.Acess_category_contacts(session_id, token) Else addIn.AccessContacts(session_id, token)
+        addIn.get_mavincrm_contacts(session_id, token)
+        addIn.get_mavincrm_contacts_create(session_id, token)
+        My.Settings.LastSyncTime = Now
+        My.Settings.Save()
+    End Sub
+
+    Private Sub Button3_Click(sender As Object, e As EventArgs) Handles Button3.Click
+        Dim addIn As ThisAddIn = Globals.ThisAddIn
+        Dim session_id As String = GlobalVariables.session_id, token As String = GlobalVariables.token
+        If CheckBox1.Checked Then addIn.Acess_category_meetings(session_id, token) Else addIn.AccessItemsCalendaer(session_id, token)
+        addIn.get_mavincrm_meetings(session_id, token)
+        addIn.get_mavincrm_meetings_create(session_id, token)
+        My.Settings.LastappointmentSync = Now
+        My.Settings.Save()
+    End Sub
+
+    Private Sub Button4_Click(sender As Object, e As EventArgs) Handles Button4.Click
+        Dim addIn As ThisAddIn = Globals.ThisAddIn
+        Dim session_id As String = GlobalVariables.session_id, token As String = GlobalVariables.token
+        If CheckBox1.Checked Then addIn.Access_category_tasks(session_id, token) Else addIn.AccessItemsTasks(session_id, token)
+        addIn.get_mavincrm_tasks(session_id, token)
+        addIn.get_mavincrm_tasks_create(session_id, token)
+        My.Settings.Lasttaskssync = Now
+        My.Settings.Save()
+    End Sub
+End Class
