@@ -4,6 +4,18 @@
 ' Usage: Host.exe <store.json> [<folder> <n>]   (folder as named in the store, n from 1)
 Public Module Host
 
+    ''' <summary>What the add-in threw in an event that Outlook raised; Outlook logs it and goes on.</summary>
+    Public ReadOnly Errors As New List(Of Exception)
+
+    Private Sub Raise(ByVal handler As Action)
+        Try
+            handler()
+        Catch ex As Exception
+            Errors.Add(ex)
+            Console.Error.WriteLine(ex)
+        End Try
+    End Sub
+
     Public Sub Main(ByVal args As String())
         If args.Length = 0 Then
             Console.Error.WriteLine("usage: Host.exe <store.json> [<folder> <n>]")
@@ -45,7 +57,7 @@ Public Module Host
                     For Each group As RibbonGroup In tab.Groups
                         For Each control As RibbonButton In group.Items.OfType(Of RibbonButton)()
                             Dim button As New Button With {.Text = control.Label, .Name = control.Name, .AutoSize = True}
-                            AddHandler button.Click, Sub() control.PerformClick()
+                            AddHandler button.Click, Sub() Raise(AddressOf control.PerformClick)
                             bar.Controls.Add(button)
                         Next
                     Next
@@ -60,7 +72,7 @@ Public Module Host
                 region.Dock = DockStyle.Bottom
                 window.Controls.Add(region)
                 regions.Add(region)
-                region.OnFormRegionShowing()
+                Raise(AddressOf region.OnFormRegionShowing)
             End If
         Next
         Dim closed As Boolean = False
