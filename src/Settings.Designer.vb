@@ -48,7 +48,8 @@ Partial Friend NotInheritable Class MySettings
     End Property
 
     <Global.System.Configuration.UserScopedSettingAttribute(),  _
-     Global.System.Diagnostics.DebuggerNonUserCodeAttribute()>  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Configuration.DefaultSettingValueAttribute("2000-01-01 00:00:00")>  _
     Public Property LastSyncTime() As Date
         Get
             Return CType(Me("LastSyncTime"),Date)
@@ -59,7 +60,8 @@ Partial Friend NotInheritable Class MySettings
     End Property
 
     <Global.System.Configuration.UserScopedSettingAttribute(),  _
-     Global.System.Diagnostics.DebuggerNonUserCodeAttribute()>  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Configuration.DefaultSettingValueAttribute("2000-01-01 00:00:00")>  _
     Public Property Lasttaskssync() As Date
         Get
             Return CType(Me("Lasttaskssync"),Date)
@@ -70,7 +72,8 @@ Partial Friend NotInheritable Class MySettings
     End Property
 
     <Global.System.Configuration.UserScopedSettingAttribute(),  _
-     Global.System.Diagnostics.DebuggerNonUserCodeAttribute()>  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Configuration.DefaultSettingValueAttribute("2000-01-01 00:00:00")>  _
     Public Property LastappointmentSync() As Date
         Get
             Return CType(Me("LastappointmentSync"),Date)
