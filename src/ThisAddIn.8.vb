@@ -100,7 +100,7 @@ Partial Public NotInheritable Class ThisAddIn
                                 Dim attendeeslastName = attendee!lastName
                                 ' Each contact adds "first last (email) ;". The string stays empty
                                 ' when there are no contact attendees.
-                                attendeesUserName = attendeesUserName + attendeesfirstName + " " + attendeeslastName + " " + "(" + attendeesemail + ") ;"
+                                attendeesUserName = attendeesUserName & attendeesfirstName & " " & attendeeslastName & " " & "(" & attendeesemail & ") ;"
 
                             Next
                         End If

@@ -282,7 +282,7 @@ Partial Public Class ThisAddIn
 
                             ' Each contact is appended as "first last (email) ;" so all attendees
                             ' end up in one string.
-                            firstname = firstname + fname + " " + lname + " " + "(" + email + ") ;"
+                            firstname = firstname & fname & " " & lname & " " & "(" & email & ") ;"
                         Next
                     End If
                 End If
