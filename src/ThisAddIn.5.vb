@@ -378,7 +378,7 @@ Partial Public NotInheritable Class ThisAddIn
                 post_create_startDTM = post_create_startDTM & "&data[" & counter_insert & "][startDateTime]=" & post_startDateTime & " 12:00:00"
                 post_create_duedate = post_create_duedate & "&data[" & counter_insert & "][dueDateTime]=" & post_dueDateTime & " 12:00:00"
                 post_create_naame = post_create_naame & "&data[" & counter_insert & "][name]=" & EncodeFormValue(item_subject)
-                post_create_description = post_create_description & "&data[" & counter_insert & "][description]=" & EncodeFormValue(item_subject)
+                post_create_description = post_create_description & "&data[" & counter_insert & "][description]=" & EncodeFormValue(item_body)
                 post_create_state = post_create_state & "&data[" & counter_insert & "][status]=" & status_Value
                 post_create_useraccess = post_create_useraccess & "&data[" & counter_insert & "][explicitReadWriteModelPermissions][type]="
 
@@ -403,7 +403,7 @@ Partial Public NotInheritable Class ThisAddIn
                     post_update_startDTM = post_update_startDTM & "&data[" & counter_update & "][startDateTime]=" & post_startDateTime & " 12:00:00"
                     post_update_duedate = post_update_duedate & "&data[" & counter_update & "][dueDateTime]=" & post_dueDateTime & " " & itemId121 & ""
                     post_update_naame = post_update_naame & "&data[" & counter_update & "][name]=" & EncodeFormValue(item_subject)
-                    post_update_description = post_update_description & "&data[" & counter_update & "][description]=" & EncodeFormValue(item_subject)
+                    post_update_description = post_update_description & "&data[" & counter_update & "][description]=" & EncodeFormValue(item_body)
                     post_update_state = post_update_state & "&data[" & counter_update & "][status]=" & status_Value
                     post_update_useraccess = post_update_useraccess & "&data[" & counter_update & "][explicitReadWriteModelPermissions][type]="
 
