@@ -63,12 +63,12 @@ Partial Public Class ThisAddIn
             Dim AllDayEvent1 As String = oitem.AllDayEvent
             Dim sdate As Date = Date.Parse(starttime)
 
-            ' This shifts the local time back a fixed 5.5 hours before formatting. The offset
-            ' ignores the machine's zone and daylight saving, so 15:30 is sent as 10:00.
-            sdate = sdate.AddHours(-5.5)
+            ' This shifts the local time back by the server's clock offset (addhours) before
+            ' formatting. With addhours 5.5, 15:30 is sent as 10:00.
+            sdate = sdate.AddHours(-My.Settings.addhours)
             Dim appointed_sdate = sdate.ToString("yyyy-MM-dd HH:mm:ss")
             Dim edate As Date = Date.Parse(endtime)
-            edate = edate.AddHours(-5.5)
+            edate = edate.AddHours(-My.Settings.addhours)
             Dim appointed_edate = edate.ToString("yyyy-MM-dd HH:mm:ss")
 
             Dim searchstring As Object = "search[name]=" & EncodeValue(name) & "&sort=name.desc"
