@@ -96,28 +96,28 @@ Partial Public NotInheritable Class ThisAddIn
             ' A contact with only a first name is sent with that name as lastName and an empty
             ' firstName.
             If (strLastName = "") Then
-                strLastName = outlookContact.FirstName
+                strLastName = FormValue(outlookContact.FirstName)
                 strFirstName = ""
             Else
-                strLastName = outlookContact.LastName
-                strFirstName = outlookContact.FirstName
+                strLastName = FormValue(outlookContact.LastName)
+                strFirstName = FormValue(outlookContact.FirstName)
             End If
-            strEmailAddress = outlookContact.Email1Address
+            strEmailAddress = FormValue(outlookContact.Email1Address)
             strCustomerID = outlookContact.CustomerID
-            strMobileNumber = outlookContact.MobileTelephoneNumber
-            strBusinessTelePhoneNumber = outlookContact.BusinessTelephoneNumber
-            strMailingAddressStreet = outlookContact.MailingAddressStreet
-            strMailingAddressCity = outlookContact.MailingAddressCity
-            strMailingAddressState = outlookContact.MailingAddressState
+            strMobileNumber = FormValue(outlookContact.MobileTelephoneNumber)
+            strBusinessTelePhoneNumber = FormValue(outlookContact.BusinessTelephoneNumber)
+            strMailingAddressStreet = FormValue(outlookContact.MailingAddressStreet)
+            strMailingAddressCity = FormValue(outlookContact.MailingAddressCity)
+            strMailingAddressState = FormValue(outlookContact.MailingAddressState)
             lastModified = outlookContact.LastModificationTime
-            strcompanyName = outlookContact.CompanyName
-            strWebpage = outlookContact.WebPage
-            strMailingFaxNumber = outlookContact.HomeFaxNumber
-            strMailingAddressPostalCode = outlookContact.MailingAddressPostalCode
-            strMailingAddressCountry = outlookContact.MailingAddressCountry
-            strTitle = outlookContact.Title
-            strBody = outlookContact.Body
-            strJobTitle = outlookContact.JobTitle
+            strcompanyName = FormValue(outlookContact.CompanyName)
+            strWebpage = FormValue(outlookContact.WebPage)
+            strMailingFaxNumber = FormValue(outlookContact.HomeFaxNumber)
+            strMailingAddressPostalCode = FormValue(outlookContact.MailingAddressPostalCode)
+            strMailingAddressCountry = FormValue(outlookContact.MailingAddressCountry)
+            strTitle = FormValue(outlookContact.Title)
+            strBody = FormValue(outlookContact.Body)
+            strJobTitle = FormValue(outlookContact.JobTitle)
 
             '*************************************************************************************
             'Check if Contact exists in Mavincrm using the Outlook Contacts primaryEmail.emailAddress.
