@@ -1,0 +1,176 @@
+Imports System.Windows.Forms
+Imports Newtonsoft.Json.Linq
+Imports OutlookAddIn2
+Imports Outlook = Microsoft.Office.Interop.Outlook
+
+' The two-way syncs (J3-J11) through Form2's buttons: Button2 contacts, Button3 calendar, Button4
+' tasks, the box CheckBox1 choosing the category push. The CRM stand-in keeps UTC; the expected
+' times follow the clock offset the add-in read at start (My.Settings.addhours).
+Public Class SyncTests
+
+    ''' <summary>A running store with these folders (Outlook's names, dates local), e.g. "{Tasks: [...]}".</summary>
+    Private Shared Function StoreOf(ByVal folders As String) As String
+        Dim storePath As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".json")
+        File.WriteAllText(storePath, "{Folders: " & folders & "}")
+        Outlook.Application.Start(storePath)
+        Return storePath
+    End Function
+
+    Private Shared Sub Press(ByVal addIn As ThisAddIn, ByVal button As String, Optional ByVal category As Boolean = False)
+        addIn.frm2.Show()   ' a button clicks only while it can be selected
+        Find(Of CheckBox)(addIn.frm2, "CheckBox1").Checked = category
+        Dim target As Button = Find(Of Button)(addIn.frm2, button)
+        Assert.Empty(Answer(AddressOf target.PerformClick))
+        addIn.frm2.Hide()
+    End Sub
+
+    Private Shared Function Items(Of T)(ByVal folder As Outlook.OlDefaultFolders) As List(Of T)
+        Return New Outlook.Application().GetNamespace("MAPI").GetDefaultFolder(folder).Items.Cast(Of T)().ToList()
+    End Function
+
+    ''' <summary>A local time as the CRM keeps it: moved back by the clock offset.</summary>
+    Private Shared Function ServerTime(ByVal local As Date) As String
+        Return local.AddHours(-CDbl(Settings("addhours"))).ToString("yyyy-MM-dd HH:mm:ss")
+    End Function
+
+    Private Shared Function Field(ByVal record As JToken, ByVal name As String) As String
+        Return CStr(record.SelectToken(name))
+    End Function
+
+    <Fact>
+    Public Sub J3_ContactsPushCreatesNewOnesAndUpdatesOnlyThoseChangedSinceTheLastSync()
+        Using crm As New Crm()
+            SignIn(crm)
+            Settings("LastSyncTime") = New Date(2024, 3, 1)
+            Dim addIn As ThisAddIn = Load(StoreOf("{Contacts: [" &
+                "{Type: 'ContactItem', FirstName: 'Ann', LastName: 'Lee', Email1Address: 'ann@x.org', MobileTelephoneNumber: '+91 98 1234', Body: 'Met in Pune & Mumbai', LastModificationTime: '2024-01-01T00:00:00'}," &
+                "{Type: 'ContactItem', FirstName: 'John', LastName: 'Smith', Email1Address: 'john.smith@acme.example.com', JobTitle: 'Head of Purchasing', LastModificationTime: '2025-01-01T00:00:00'}," &
+                "{Type: 'ContactItem', FirstName: 'Mary', LastName: 'Jones', Email1Address: 'mary.jones@globex.example.com', JobTitle: 'CEO', LastModificationTime: '2024-01-01T00:00:00'}]}"))
+            Press(addIn, "Button2")
+            Dim ann As JToken = crm.Records("contacts", "primaryEmail.emailAddress", "ann@x.org").Single()
+            Assert.Equal({"Ann", "Lee", "+91 98 1234", "Met in Pune & Mumbai", "5"}, {"firstName", "lastName", "mobilePhone", "description", "state.id"}.Select(Function(f) Field(ann, f)))
+            Assert.Equal("Head of Purchasing", Field(crm.Records("contacts", "id", "7").Single(), "jobTitle"))
+            Assert.Equal("CTO", Field(crm.Records("contacts", "id", "8").Single(), "jobTitle"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J4_TickedBoxPushesOnlyTheCategorizedContact()
+        Using crm As New Crm()
+            SignIn(crm)
+            Dim addIn As ThisAddIn = Load(StoreOf("{Contacts: [" &
+                "{Type: 'ContactItem', FirstName: 'Ann', LastName: 'Lee', Email1Address: 'ann@x.org', MobileTelephoneNumber: '+91 98 1234', Categories: 'Sync To Mavincrm'}," &
+                "{Type: 'ContactItem', FirstName: 'Bob', LastName: 'Ng', Email1Address: 'bob@x.org', Categories: 'Personal'}]}"))
+            Press(addIn, "Button2", category:=True)
+            Assert.Equal("+91 98 1234", Field(crm.Records("contacts", "primaryEmail.emailAddress", "ann@x.org").Single(), "mobilePhone"))
+            Assert.Empty(crm.Records("contacts", "primaryEmail.emailAddress", "bob@x.org"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J5_ContactsPullUpdatesTheContactOfThatAddressAndCreatesTheMissingOnesOnce()
+        Using crm As New Crm()
+            SignIn(crm)
+            ' A fresh profile; John is left out of the push (not in the category), so the CRM's older
+            ' change to him comes back.
+            Dim addIn As ThisAddIn = Load(StoreOf("{Contacts: [{Type: 'ContactItem', FirstName: 'John', LastName: 'Smith', Email1Address: 'john.smith@acme.example.com', MobileTelephoneNumber: 'old'}]}"))
+            Press(addIn, "Button2", category:=True)
+            Press(addIn, "Button2", category:=True)
+            Dim contacts As List(Of Outlook.ContactItem) = Items(Of Outlook.ContactItem)(Outlook.OlDefaultFolders.olFolderContacts)
+            Assert.Equal({"john.smith@acme.example.com", "mary.jones@globex.example.com", "peter.brown@example.org"}, contacts.Select(Function(c) c.Email1Address))
+            Assert.Equal("+1 555 0101", contacts(0).MobileTelephoneNumber)
+            Assert.Equal({"Mary", "Jones", "London", "Ms.", "CTO"}, {contacts(1).FirstName, contacts(1).LastName, contacts(1).MailingAddressCity, contacts(1).Title, contacts(1).JobTitle})
+            Assert.Equal(3, crm.Data()("contacts").Count())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J6_NewAppointmentBecomesAMeetingLinkedToTheAttendeesContact()
+        Using crm As New Crm()
+            SignIn(crm)
+            Dim addIn As ThisAddIn = Load(StoreOf("{Calendar: [{Type: 'AppointmentItem', Subject: 'Demo', Body: 'Show the site', Location: 'Room 2', Start: '2025-03-03T10:00:00', End: '2025-03-03T11:00:00', Recipients: [{Name: 'John Smith', Address: 'john.smith@acme.example.com', Type: 1}]}]}"))
+            Press(addIn, "Button3")
+            Dim demo As JToken = crm.Records("meetings", "name", "Demo").Single()
+            Assert.Equal({"Show the site", "Room 2", ServerTime(#3/3/2025 10:00:00 AM#), ServerTime(#3/3/2025 11:00:00 AM#), "7"}, {"description", "location", "startDateTime", "endDateTime", "activityItems[0].modelId"}.Select(Function(f) Field(demo, f)))
+            Press(addIn, "Button3")
+            Dim appointment As Outlook.AppointmentItem = Items(Of Outlook.AppointmentItem)(Outlook.OlDefaultFolders.olFolderCalendar).First()
+            Assert.Equal({#3/3/2025 10:00:00 AM#, #3/3/2025 11:00:00 AM#}, {appointment.Start, appointment.End})
+            Assert.Equal("John Smith", appointment.RequiredAttendees)
+            Assert.Single(crm.Records("meetings", "name", "Demo"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J7_TickedBoxPushesOnlyTheCategorizedAppointmentShiftedByTheClockOffset()
+        Using crm As New Crm()
+            SignIn(crm)
+            Dim addIn As ThisAddIn = Load(StoreOf("{Calendar: [" &
+                "{Type: 'AppointmentItem', Subject: 'Demo', Start: '2025-03-03T10:00:00', End: '2025-03-03T11:00:00', Categories: 'Sync To Mavincrm'}," &
+                "{Type: 'AppointmentItem', Subject: 'Lunch', Start: '2025-03-03T13:00:00', End: '2025-03-03T14:00:00'}]}"))
+            Press(addIn, "Button3", category:=True)
+            Dim demo As JToken = crm.Records("meetings", "name", "Demo").Single()
+            Assert.Equal({ServerTime(#3/3/2025 10:00:00 AM#), ServerTime(#3/3/2025 11:00:00 AM#)}, {Field(demo, "startDateTime"), Field(demo, "endDateTime")})
+            Assert.Empty(crm.Records("meetings", "name", "Lunch"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J8_CrmMeetingsComeBackShiftedByTheClockOffsetWithTheirAttendees()
+        Using crm As New Crm()
+            SignIn(crm)
+            Dim addIn As ThisAddIn = Load(StoreOf("{}"))
+            Press(addIn, "Button3")
+            Dim hours As Double = CDbl(Settings("addhours"))
+            Dim calendar As List(Of Outlook.AppointmentItem) = Items(Of Outlook.AppointmentItem)(Outlook.OlDefaultFolders.olFolderCalendar)
+            Assert.Equal({"Project kickoff", "Quarterly review"}, calendar.Select(Function(a) a.Subject))
+            Assert.Equal({#6/3/2024 9:00:00 AM#.AddHours(hours), #6/3/2024 10:30:00 AM#.AddHours(hours)}, {calendar(0).Start, calendar(0).End})
+            Assert.Equal({"Kickoff of the website relaunch", "Acme HQ", "John Smith"}, {calendar(0).Body, calendar(0).Location, calendar(0).RequiredAttendees})
+            Assert.Equal({#6/10/2024 2:00:00 PM#.AddHours(hours), #6/10/2024 2:00:00 PM#.AddHours(hours)}, {calendar(1).Start, calendar(1).End})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J9_TasksPushMapsTheStatusAndSendsTheBodyAsDescription()
+        Using crm As New Crm()
+            SignIn(crm)
+            Dim addIn As ThisAddIn = Load(StoreOf("{Tasks: [" &
+                "{Type: 'TaskItem', Subject: 'Call Ann', Body: 'Ask about the offer', StartDate: '2025-03-03T00:00:00', DueDate: '2025-03-05T00:00:00', Status: 1}," &
+                "{Type: 'TaskItem', Subject: 'File report', Body: 'Q1', StartDate: '2025-03-03T00:00:00', DueDate: '2025-03-04T00:00:00', Status: 2}]}"))
+            Press(addIn, "Button4")
+            Dim callAnn As JToken = crm.Records("tasks", "name", "Call Ann").Single()
+            Assert.Equal({"Ask about the offer", "2", "2025-03-03 12:00:00", "2025-03-05 12:00:00"}, {"description", "status", "startDateTime", "dueDateTime"}.Select(Function(f) Field(callAnn, f)))
+            Assert.Equal("5", Field(crm.Records("tasks", "name", "File report").Single(), "status"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J10_TickedBoxPushesOnlyTheCategorizedTask()
+        Using crm As New Crm()
+            SignIn(crm)
+            Dim addIn As ThisAddIn = Load(StoreOf("{Tasks: [" &
+                "{Type: 'TaskItem', Subject: 'Call Ann', Body: 'Ask about the offer', StartDate: '2025-03-03T00:00:00', DueDate: '2025-03-05T00:00:00', Status: 3, Categories: 'Sync To Mavincrm'}," &
+                "{Type: 'TaskItem', Subject: 'Buy milk', StartDate: '2025-03-03T00:00:00', DueDate: '2025-03-03T00:00:00'}]}"))
+            Press(addIn, "Button4", category:=True)
+            Dim callAnn As JToken = crm.Records("tasks", "name", "Call Ann").Single()
+            Assert.Equal({"Ask about the offer", "3", "2025-03-05 12:00:00"}, {"description", "status", "dueDateTime"}.Select(Function(f) Field(callAnn, f)))
+            Assert.Empty(crm.Records("tasks", "name", "Buy milk"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J11_CrmTasksComeBackWithTheirStatusAndAnUpdatedTaskKeepsItsTimeOfDay()
+        Using crm As New Crm()
+            SignIn(crm)
+            Dim addIn As ThisAddIn = Load(StoreOf("{Tasks: [{Type: 'TaskItem', Subject: 'Send proposal', StartDate: '2024-05-06T00:00:00', DueDate: '2024-05-12T00:00:00', Status: 0}]}"))
+            Press(addIn, "Button4")
+            Press(addIn, "Button4")
+            Assert.Equal("2024-05-12 17:00:00", Field(crm.Records("tasks", "id", "12").Single(), "dueDateTime"))
+            Dim tasks As List(Of Outlook.TaskItem) = Items(Of Outlook.TaskItem)(Outlook.OlDefaultFolders.olFolderTasks)
+            Assert.Equal({"Send proposal", "Prepare contract"}, tasks.Select(Function(t) t.Subject))
+            Assert.Equal(#5/12/2024 5:00:00 PM#, tasks(0).DueDate)
+            Assert.Equal({Outlook.OlTaskStatus.olTaskNotStarted, Outlook.OlTaskStatus.olTaskInProgress}, tasks.Select(Function(t) t.Status).ToArray())
+            Assert.Equal({"Support contract draft", "2024-05-20 12:00"}, {tasks(1).Body, tasks(1).DueDate.ToString("yyyy-MM-dd HH:mm")})
+            Assert.Equal(2, crm.Data()("tasks").Count())
+        End Using
+    End Sub
+End Class
