@@ -162,6 +162,7 @@ Partial Public Class FormRegion3
 
         Dim reader As StreamReader = New StreamReader(postStream)
         Dim readToEnd As String = reader.ReadToEnd()
+        response.Close()
 
         Dim resp As Object = JsonConvert.DeserializeObject(readToEnd)
 
@@ -411,6 +412,7 @@ Partial Public Class FormRegion3
 
                     Dim reader As StreamReader = New StreamReader(postStream)
                     Dim readToEnd As String = reader.ReadToEnd()
+                    response.Close()
 
                     Dim resp As Object = JsonConvert.DeserializeObject(readToEnd)
                     Dim counter As Object = resp("data")("totalCount")
@@ -514,7 +516,7 @@ Partial Public Class FormRegion3
 
     ''' <summary>
     ''' The session and token arguments are overwritten with the global values, so callers' values
-    ''' have no effect. Returns an empty string and reads no response.
+    ''' have no effect. Returns an empty string; the response is closed unread.
     ''' </summary>
     Public Shared Function create_outlook_email_in_mavincrm_as_onversation(ByVal session_id As String, ByVal token As String, ByVal postData_create As String, ByVal sUrl_create As String, ByVal counter_insert As String)
 
@@ -538,6 +540,7 @@ Partial Public Class FormRegion3
         postStreamcampaign.Write(byteData, 0, byteData.Length)
         Dim inserted_id = ""
         postStreamcampaign.Close()
+        requestcampaign.GetResponse().Close()
         MsgBox("Conversation updated")
         Return inserted_id
     End Function
@@ -608,7 +611,7 @@ Partial Public Class FormRegion3
         Dim ro = requestcampaign.GetResponse()
         postStreamcampaign = ro.GetResponseStream()
         Dim readercampaign As StreamReader = New StreamReader(postStreamcampaign)
-
+        ro.Close()
 
     End Sub
 

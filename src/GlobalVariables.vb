@@ -591,6 +591,7 @@ Public Class GlobalVariables
         Dim objStream As IO.Stream = objResponse.GetResponseStream
         Dim Reader As New IO.StreamReader(objStream)
         Dim sResponse As String = Reader.ReadToEnd()
+        objResponse.Close()
 
         jsonResult = JsonConvert.DeserializeObject(sResponse)
 

@@ -171,6 +171,7 @@ Partial Public Class Ribbon1
             stream = responses.GetResponseStream
             Dim reader = New System.IO.StreamReader(stream)
             Dim response_cont = reader.ReadToEnd()
+            responses.Close()
             Dim current_country_list = JsonConvert.DeserializeObject(response_cont)
             ' totalCount decides the path: above zero updates the first matching conversation,
             ' zero creates a new one.
@@ -296,6 +297,7 @@ Partial Public Class Ribbon1
                     stream1 = responses2.GetResponseStream
                     Dim reader1 = New System.IO.StreamReader(stream1)
                     Dim response_cont1 = reader1.ReadToEnd()
+                    responses2.Close()
                     Dim current_country_list1 = JsonConvert.DeserializeObject(response_cont1)
                     ' Users who match are added only as participants and never appear in the
                     ' contacted string.
@@ -320,6 +322,7 @@ Partial Public Class Ribbon1
                         stream4.Close()
                         Dim responses4 As WebResponse = request4.GetResponse()
                         stream4 = responses4.GetResponseStream
+                        responses4.Close()
                     Else
                         Dim post5 As String = ""
                         post5 = ("search[primaryEmail][emailAddress]=" & (FormValue(recepi_email) + "&sort=firstName.desc"))

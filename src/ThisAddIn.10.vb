@@ -347,6 +347,7 @@ OlCategoryColor.olCategoryColorDarkPurple, OlCategoryShortcutKey.olCategoryShort
         Dim datastream2 As Stream = response2.GetResponseStream()
         Dim reader2 As StreamReader = New StreamReader(datastream2)
         Dim datacss2 As String = reader2.ReadToEnd()
+        response2.Close()
 
         obj = JsonConvert.DeserializeObject(datacss2)
 
