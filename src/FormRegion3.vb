@@ -481,6 +481,7 @@ Partial Public Class FormRegion3
                             Dim fname As String = attachment.FileName
                             ' Spaces are removed, so "My offer.pdf" is passed on as "Myoffer.pdf".
                             fname = fname.Replace(" ", "")
+                            attachment.SaveAsFile(toSavePath & "\" & fname)
                             Dim attachmentname As String = attachment.DisplayName
 
                             Dim fileid = ThisAddIn.form_uplaod_crm(toSavePath, fname)
