@@ -226,6 +226,9 @@ Partial Public Class Ribbon1
                         post = "data[0][id]=" & conv_id & "&data[0][modelRelations][comments][0][action]=add&data[0][modelRelations][comments][0][modelId]=" & conversation_id & "&data[0][modelRelations][comments][0][modelClassName]=Comment&data[0][pipelineStorage]=" & FormValue(pipeline_storage) & "&data[0][salesTerritory]=" & FormValue(sales_territory) & "&data[0][timeframe]=" & FormValue(timeframe) & ""
                     End If
                     FormRegion3.create_outlook_email_in_mavincrm_as_onversation_with_attachment(session_id, token, post, url1, update)
+                ElseIf Not existing_client_id = "" Then
+                    ' A new mail with a stored subject sends the update built beside the removal above.
+                    FormRegion3.create_outlook_email_in_mavincrm_as_onversation_with_attachment(session_id, token, post, url1, update)
                 End If
                 For Each file As Object In objMsg.Attachments
                     ' Every attachment uses the same fixed folder, which is created on first use.
