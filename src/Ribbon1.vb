@@ -171,6 +171,7 @@ Partial Public Class Ribbon1
             stream = responses.GetResponseStream
             Dim reader = New System.IO.StreamReader(stream)
             Dim response_cont = reader.ReadToEnd()
+            responses.Close()
             Dim current_country_list = JsonConvert.DeserializeObject(response_cont)
             ' totalCount decides the path: above zero updates the first matching conversation,
             ' zero creates a new one.
@@ -224,6 +225,9 @@ Partial Public Class Ribbon1
                     Else
                         post = "data[0][id]=" & conv_id & "&data[0][modelRelations][comments][0][action]=add&data[0][modelRelations][comments][0][modelId]=" & conversation_id & "&data[0][modelRelations][comments][0][modelClassName]=Comment&data[0][pipelineStorage]=" & FormValue(pipeline_storage) & "&data[0][salesTerritory]=" & FormValue(sales_territory) & "&data[0][timeframe]=" & FormValue(timeframe) & ""
                     End If
+                    FormRegion3.create_outlook_email_in_mavincrm_as_onversation_with_attachment(session_id, token, post, url1, update)
+                ElseIf Not existing_client_id = "" Then
+                    ' A new mail with a stored subject sends the update built beside the removal above.
                     FormRegion3.create_outlook_email_in_mavincrm_as_onversation_with_attachment(session_id, token, post, url1, update)
                 End If
                 For Each file As Object In objMsg.Attachments
@@ -296,6 +300,7 @@ Partial Public Class Ribbon1
                     stream1 = responses2.GetResponseStream
                     Dim reader1 = New System.IO.StreamReader(stream1)
                     Dim response_cont1 = reader1.ReadToEnd()
+                    responses2.Close()
                     Dim current_country_list1 = JsonConvert.DeserializeObject(response_cont1)
                     ' Users who match are added only as participants and never appear in the
                     ' contacted string.
@@ -320,6 +325,7 @@ Partial Public Class Ribbon1
                         stream4.Close()
                         Dim responses4 As WebResponse = request4.GetResponse()
                         stream4 = responses4.GetResponseStream
+                        responses4.Close()
                     Else
                         Dim post5 As String = ""
                         post5 = ("search[primaryEmail][emailAddress]=" & (FormValue(recepi_email) + "&sort=firstName.desc"))
