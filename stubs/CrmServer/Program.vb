@@ -234,47 +234,21 @@ Module Program
     End Function
 
     ' POST search/filter: data[search][searchAttributeData][clauses][k][attributeName|
-    ' relatedAttributeName|operatorType|value], [structure] such as "1 AND (2 OR 3)", data[pagination].
+    ' relatedAttributeName|operatorType|value], [structure] such as "1", "1 AND 2" or "1 OR 2 OR 3"
+    ' (the add-in never mixes AND with OR), data[pagination].
     Private Function Search(coll As String, data As JObject) As JObject
         Dim attributes = Lookup(data, {"search", "searchAttributeData"})
         Dim clauses = If(TryCast(Lookup(attributes, {"clauses"}), JObject), New JObject())
         Dim expression = Text(Lookup(attributes, {"structure"}))
         If expression = "" Then expression = String.Join(" AND ", clauses.Properties().Select(Function(p) p.Name))
-        Dim tokens = Regex.Matches(expression, "\d+|AND|OR|\(|\)", RegexOptions.IgnoreCase).Cast(Of Match)().Select(Function(m) m.Value.ToUpperInvariant()).ToList()
-        Dim found = Records(coll).Where(Function(r)
-                                            Dim i = 0
-                                            Return tokens.Count = 0 OrElse AnyOf(tokens, i, r, clauses)
-                                        End Function).ToList()
+        Dim numbers = Regex.Matches(expression, "\d+").Cast(Of Match)().Select(Function(m) m.Value).ToList()
+        Dim anyOne = Regex.IsMatch(expression, "\bOR\b", RegexOptions.IgnoreCase)
+        Dim found = Records(coll).Where(Function(r) numbers.Count = 0 OrElse
+            If(anyOne, numbers.Any(Function(n) Matches(n, r, clauses)), numbers.All(Function(n) Matches(n, r, clauses)))).ToList()
         Return Page(found, data("pagination"))
     End Function
 
-    ' expression := term {OR term}; term := factor {AND factor}; factor := clause number | ( expression )
-    Private Function AnyOf(tokens As List(Of String), ByRef i As Integer, rec As JObject, clauses As JObject) As Boolean
-        Dim result = AllOf(tokens, i, rec, clauses)
-        While i < tokens.Count AndAlso tokens(i) = "OR"
-            i += 1
-            result = AllOf(tokens, i, rec, clauses) Or result
-        End While
-        Return result
-    End Function
-
-    Private Function AllOf(tokens As List(Of String), ByRef i As Integer, rec As JObject, clauses As JObject) As Boolean
-        Dim result = Factor(tokens, i, rec, clauses)
-        While i < tokens.Count AndAlso tokens(i) = "AND"
-            i += 1
-            result = Factor(tokens, i, rec, clauses) And result
-        End While
-        Return result
-    End Function
-
-    Private Function Factor(tokens As List(Of String), ByRef i As Integer, rec As JObject, clauses As JObject) As Boolean
-        Dim token = tokens(i)
-        i += 1
-        If token = "(" Then
-            Dim result = AnyOf(tokens, i, rec, clauses)
-            i += 1
-            Return result
-        End If
+    Private Function Matches(token As String, rec As JObject, clauses As JObject) As Boolean
         Dim clause = TryCast(clauses(token), JObject)
         If clause Is Nothing Then Throw New ArgumentException("The structure names clause " & token & ", which is not given.")
         Dim path As New List(Of String) From {Text(clause("attributeName"))}

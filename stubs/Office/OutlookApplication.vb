@@ -238,19 +238,11 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Selection
-        Implements IEnumerable
-
-        Private ReadOnly list As List(Of Object)
+        Inherits OutlookList(Of Object)
 
         Friend Sub New(ByVal list As List(Of Object))
-            Me.list = list
+            MyBase.New(list)
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return list.Count
-            End Get
-        End Property
 
         ''' <summary>The selected item at this position, from 1.</summary>
         Default Public ReadOnly Property Item(ByVal Index As Integer) As Object
@@ -258,10 +250,6 @@ Namespace Microsoft.Office.Interop.Outlook
                 Return list(Index - 1)
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return list.GetEnumerator()
-        End Function
     End Class
 
     ''' <summary>A window showing one item.</summary>

@@ -427,23 +427,11 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Recipients
-        Implements IEnumerable
-
-        Private ReadOnly list As List(Of Recipient)
+        Inherits OutlookList(Of Recipient)
 
         Friend Sub New(ByVal list As List(Of Recipient))
-            Me.list = list
+            MyBase.New(list)
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return list.Count
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return list.ToList().GetEnumerator()
-        End Function
 
         Friend Function Names(ByVal type As Integer) As String
             Return String.Join("; ", list.Where(Function(r) r.Type = type).Select(Function(r) r.Name))
@@ -482,19 +470,11 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Attachments
-        Implements IEnumerable
-
-        Private ReadOnly list As List(Of Attachment)
+        Inherits OutlookList(Of Attachment)
 
         Friend Sub New(ByVal list As List(Of Attachment))
-            Me.list = list
+            MyBase.New(list)
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return list.Count
-            End Get
-        End Property
 
         ''' <summary>Attaches a copy of the file's bytes; the name is the part after the last "\" or "/".</summary>
         Public Function Add(ByVal Source As Object, Optional ByVal Type As Object = Nothing, Optional ByVal Position As Object = Nothing, Optional ByVal DisplayName As Object = Nothing) As Attachment
@@ -509,6 +489,22 @@ Namespace Microsoft.Office.Interop.Outlook
             list.Add(attachment)
             Return attachment
         End Function
+    End Class
+    ''' <summary>What Outlook's small collections share: a count, and For Each over a copy of the items.</summary>
+    Public MustInherit Class OutlookList(Of T)
+        Implements IEnumerable
+
+        Protected ReadOnly list As List(Of T)
+
+        Friend Sub New(ByVal list As List(Of T))
+            Me.list = list
+        End Sub
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return list.Count
+            End Get
+        End Property
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return list.ToList().GetEnumerator()
