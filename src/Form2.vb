@@ -31,36 +31,26 @@ Public Class Form2
     ' CRM's changes, creates what Outlook lacks, then stamps its own last-sync time. The sync
     ' methods write their status on frm2, so the window pressed becomes frm2 (on a fresh profile it
     ' is the settings window that login_credentials opened).
-    Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
+    Private Sub SyncButton_Click(sender As Object, e As EventArgs) Handles Button2.Click, Button3.Click, Button4.Click
         Dim addIn As ThisAddIn = Globals.ThisAddIn
         addIn.frm2 = Me
         Dim session_id As String = GlobalVariables.session_id, token As String = GlobalVariables.token
-        If CheckBox1.Checked Then addIn.Acess_category_contacts(session_id, token) Else addIn.AccessContacts(session_id, token)
-        addIn.get_mavincrm_contacts(session_id, token)
-        addIn.get_mavincrm_contacts_create(session_id, token)
-        My.Settings.LastSyncTime = Now
-        My.Settings.Save()
-    End Sub
-
-    Private Sub Button3_Click(sender As Object, e As EventArgs) Handles Button3.Click
-        Dim addIn As ThisAddIn = Globals.ThisAddIn
-        addIn.frm2 = Me
-        Dim session_id As String = GlobalVariables.session_id, token As String = GlobalVariables.token
-        If CheckBox1.Checked Then addIn.Acess_category_meetings(session_id, token) Else addIn.AccessItemsCalendaer(session_id, token)
-        addIn.get_mavincrm_meetings(session_id, token)
-        addIn.get_mavincrm_meetings_create(session_id, token)
-        My.Settings.LastappointmentSync = Now
-        My.Settings.Save()
-    End Sub
-
-    Private Sub Button4_Click(sender As Object, e As EventArgs) Handles Button4.Click
-        Dim addIn As ThisAddIn = Globals.ThisAddIn
-        addIn.frm2 = Me
-        Dim session_id As String = GlobalVariables.session_id, token As String = GlobalVariables.token
-        If CheckBox1.Checked Then addIn.Access_category_tasks(session_id, token) Else addIn.AccessItemsTasks(session_id, token)
-        addIn.get_mavincrm_tasks(session_id, token)
-        addIn.get_mavincrm_tasks_create(session_id, token)
-        My.Settings.Lasttaskssync = Now
+        If sender Is Button2 Then
+            If CheckBox1.Checked Then addIn.Acess_category_contacts(session_id, token) Else addIn.AccessContacts(session_id, token)
+            addIn.get_mavincrm_contacts(session_id, token)
+            addIn.get_mavincrm_contacts_create(session_id, token)
+            My.Settings.LastSyncTime = Now
+        ElseIf sender Is Button3 Then
+            If CheckBox1.Checked Then addIn.Acess_category_meetings(session_id, token) Else addIn.AccessItemsCalendaer(session_id, token)
+            addIn.get_mavincrm_meetings(session_id, token)
+            addIn.get_mavincrm_meetings_create(session_id, token)
+            My.Settings.LastappointmentSync = Now
+        Else
+            If CheckBox1.Checked Then addIn.Access_category_tasks(session_id, token) Else addIn.AccessItemsTasks(session_id, token)
+            addIn.get_mavincrm_tasks(session_id, token)
+            addIn.get_mavincrm_tasks_create(session_id, token)
+            My.Settings.Lasttaskssync = Now
+        End If
         My.Settings.Save()
     End Sub
 End Class
