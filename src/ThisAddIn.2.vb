@@ -102,6 +102,9 @@ Partial Public Class ThisAddIn
             list_meetings = responseObj_meetings_search("data")("totalCount")
 
 
+            ' Each appointment's links carry the data[n] index of the batch it goes into.
+            recipient_activity = ""
+            Dim n As Integer = If(list_meetings < 1, i, j)
             If Not recipients Is Nothing Then
                 Dim k As Integer = 0
 
@@ -147,7 +150,7 @@ Partial Public Class ThisAddIn
                     End If
 
 
-                    recipient_activity = If(list_contacts < 1, recipient_activity, recipient_activity & "&data[" & j & "][modelRelations][activityItems][" & k & "][action]=add&data[" & j & "][modelRelations][activityItems][" & k & "][modelId]=" & contactIds & "&data[" & j & "][modelRelations][activityItems][" & k & "][modelClassName]=Contact")
+                    recipient_activity = If(list_contacts < 1, recipient_activity, recipient_activity & "&data[" & n & "][modelRelations][activityItems][" & k & "][action]=add&data[" & n & "][modelRelations][activityItems][" & k & "][modelId]=" & contactIds & "&data[" & n & "][modelRelations][activityItems][" & k & "][modelClassName]=Contact")
 
                     ' k advances for every recipient, whether a contact was found or not.
                     ' Activity-item indices therefore follow recipient position and can have gaps.
@@ -167,7 +170,7 @@ Partial Public Class ThisAddIn
                 create_param_name = create_param_name & "&data[" & i & "][name]=" & EncodeValue(name)
                 create_param_desc = create_param_desc & "&data[" & i & "][description]=" & EncodeValue(desc)
                 create_explicitReadWriteModelPermissions = create_explicitReadWriteModelPermissions & "&data[" & i & "][explicitReadWriteModelPermissions][type]="
-                create_recipient_contactid = recipient_activity
+                create_recipient_contactid = create_recipient_contactid & recipient_activity
                 i = i + 1
             ElseIf LastappointmentSync <= lastmodifieddate Then
                 Dim meeting_id As String
@@ -183,7 +186,7 @@ Partial Public Class ThisAddIn
                 update_param_name = update_param_name & "&data[" & j & "][name]=" & EncodeValue(name)
                 update_param_desc = update_param_desc & "&data[" & j & "][description]=" & EncodeValue(desc)
                 update_explicitReadWriteModelPermissions = update_explicitReadWriteModelPermissions & "&data[" & j & "][explicitReadWriteModelPermissions][type]="
-                update_recipient_contactid = recipient_activity
+                update_recipient_contactid = update_recipient_contactid & recipient_activity
                 j = j + 1
 
 

@@ -126,6 +126,8 @@ Partial Public NotInheritable Class ThisAddIn
 
 
                 Dim itemsId_meeting As String = ""
+                ' The links carry the data[n] index of the batch this meeting goes into.
+                Dim meeting_index As Integer = If(totalcount_meeting < 1, counter_insert, counter_update)
                 If item_recipients IsNot Nothing Then
 
                     Dim i_contact As Integer = 0
@@ -178,7 +180,7 @@ Partial Public NotInheritable Class ThisAddIn
 
                             ' i_contact counts every recipient, matched or not, so activityItems
                             ' indexes skip numbers where an address had no contact.
-                            itemsId_meeting = itemsId_meeting & "&data[" & counter_insert & "][modelRelations][activityItems][" & i_contact & "][action]=add&data[" & counter_insert & "][modelRelations][activityItems][" & i_contact & "][modelId]=" & itemsId & "&data[" & counter_insert & "][modelRelations][activityItems][" & i_contact & "][modelClassName]=Contact"
+                            itemsId_meeting = itemsId_meeting & "&data[" & meeting_index & "][modelRelations][activityItems][" & i_contact & "][action]=add&data[" & meeting_index & "][modelRelations][activityItems][" & i_contact & "][modelId]=" & itemsId & "&data[" & meeting_index & "][modelRelations][activityItems][" & i_contact & "][modelClassName]=Contact"
 
                         End If
                         i_contact += 1
@@ -202,7 +204,7 @@ Partial Public NotInheritable Class ThisAddIn
                     post_create_Name = post_create_Name & "&data[" & counter_insert & "][name]=" & EncodeFormValue(item_subject_)
                     post_create_description = post_create_description & "&data[" & counter_insert & "][description]=" & EncodeFormValue(item_body_)
                     post_create_useraccess = post_create_useraccess & "&data[" & counter_insert & "][explicitReadWriteModelPermissions][type]="
-                    post_create_contactid = itemsId_meeting
+                    post_create_contactid = post_create_contactid & itemsId_meeting
 
                     ' Incremented only after all fields for index n are appended; moving it
                     ' earlier would split one meeting across two indexes.
@@ -223,7 +225,7 @@ Partial Public NotInheritable Class ThisAddIn
                         post_update_Name = post_update_Name & "&data[" & counter_update & "][name]=" & EncodeFormValue(item_subject_)
                         post_update_description = post_update_description & "&data[" & counter_update & "][description]=" & EncodeFormValue(item_body_)
                         post_update_useraccess = post_update_useraccess & "&data[" & counter_update & "][explicitReadWriteModelPermissions][type]="
-                        post_update_contactid = itemsId_meeting
+                        post_update_contactid = post_update_contactid & itemsId_meeting
 
                         counter_update = counter_update + 1
                     Else

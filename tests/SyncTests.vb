@@ -84,33 +84,48 @@ Public Class SyncTests
         End Using
     End Sub
 
+    ''' <summary>Each meeting's contact ids, in order, by name.</summary>
+    Private Shared Function Links(ByVal crm As Crm, ByVal name As String) As String
+        Return String.Join(",", crm.Records("meetings", "name", name).Single()("activityItems").Select(Function(l) CStr(l("modelId"))))
+    End Function
+
     <Fact>
-    Public Sub J6_NewAppointmentBecomesAMeetingLinkedToTheAttendeesContact()
+    Public Sub J6_OnePressLinksEachUpdatedAndNewMeetingToItsOwnAttendeesContacts()
         Using crm As New Crm()
             SignIn(crm)
-            Dim addIn As ThisAddIn = Load(StoreOf("{Calendar: [{Type: 'AppointmentItem', Subject: 'Demo', Body: 'Show the site', Location: 'Room 2', Start: '2025-03-03T10:00:00', End: '2025-03-03T11:00:00', Recipients: [{Name: 'John Smith', Address: 'john.smith@acme.example.com', Type: 1}]}]}"))
+            Dim addIn As ThisAddIn = Load(StoreOf("{Calendar: [" &
+                "{Type: 'AppointmentItem', Subject: 'Demo', Body: 'Show the site', Location: 'Room 2', Start: '2025-03-03T10:00:00', End: '2025-03-03T11:00:00', Recipients: [{Name: 'John Smith', Address: 'john.smith@acme.example.com', Type: 1}, {Name: 'Nobody', Address: 'nobody@none.example', Type: 1}]}," &
+                "{Type: 'AppointmentItem', Subject: 'Quarterly review', Start: '2025-03-04T10:00:00', End: '2025-03-04T11:00:00', Recipients: [{Name: 'Mary Jones', Address: 'mary.jones@globex.example.com', Type: 1}]}," &
+                "{Type: 'AppointmentItem', Subject: 'Lunch', Start: '2025-03-05T12:00:00', End: '2025-03-05T13:00:00'}]}"))
             Press(addIn, "Button3")
             Dim demo As JToken = crm.Records("meetings", "name", "Demo").Single()
-            Assert.Equal({"Show the site", "Room 2", ServerTime(#3/3/2025 10:00:00 AM#), ServerTime(#3/3/2025 11:00:00 AM#), "7"}, {"description", "location", "startDateTime", "endDateTime", "activityItems[0].modelId"}.Select(Function(f) Field(demo, f)))
+            Assert.Equal({"Show the site", "Room 2", ServerTime(#3/3/2025 10:00:00 AM#), ServerTime(#3/3/2025 11:00:00 AM#)}, {"description", "location", "startDateTime", "endDateTime"}.Select(Function(f) Field(demo, f)))
+            Assert.Equal({"7", "8", ""}, {"Demo", "Quarterly review", "Lunch"}.Select(Function(n) Links(crm, n)))
             Press(addIn, "Button3")
-            Dim appointment As Outlook.AppointmentItem = Items(Of Outlook.AppointmentItem)(Outlook.OlDefaultFolders.olFolderCalendar).First()
-            Assert.Equal({#3/3/2025 10:00:00 AM#, #3/3/2025 11:00:00 AM#}, {appointment.Start, appointment.End})
-            Assert.Equal("John Smith", appointment.RequiredAttendees)
-            Assert.Single(crm.Records("meetings", "name", "Demo"))
+            Dim calendar As List(Of Outlook.AppointmentItem) = Items(Of Outlook.AppointmentItem)(Outlook.OlDefaultFolders.olFolderCalendar)
+            Assert.Equal({#3/3/2025 10:00:00 AM#, #3/3/2025 11:00:00 AM#}, {calendar(0).Start, calendar(0).End})
+            Assert.Equal({"John Smith", "Mary Jones", ""}, calendar.Take(3).Select(Function(a) a.RequiredAttendees))
+            Assert.Equal(4, crm.Data()("meetings").Count())
         End Using
     End Sub
 
     <Fact>
-    Public Sub J7_TickedBoxPushesOnlyTheCategorizedAppointmentShiftedByTheClockOffset()
+    Public Sub J7_TickedBoxPushesOnlyTheCategorizedAppointmentsShiftedAndEachLinkedToItsOwnContacts()
         Using crm As New Crm()
             SignIn(crm)
             Dim addIn As ThisAddIn = Load(StoreOf("{Calendar: [" &
-                "{Type: 'AppointmentItem', Subject: 'Demo', Start: '2025-03-03T10:00:00', End: '2025-03-03T11:00:00', Categories: 'Sync To Mavincrm'}," &
+                "{Type: 'AppointmentItem', Subject: 'Quarterly review', Start: '2025-03-04T10:00:00', End: '2025-03-04T11:00:00', Categories: 'Sync To Mavincrm', Recipients: [{Name: 'Mary Jones', Address: 'mary.jones@globex.example.com', Type: 1}]}," &
+                "{Type: 'AppointmentItem', Subject: 'Demo', Start: '2025-03-03T10:00:00', End: '2025-03-03T11:00:00', Categories: 'Sync To Mavincrm', Recipients: [{Name: 'John Smith', Address: 'john.smith@acme.example.com', Type: 1}, {Name: 'Nobody', Address: 'nobody@none.example', Type: 1}, {Name: 'Peter Brown', Address: 'peter.brown@example.org', Type: 1}]}," &
+                "{Type: 'AppointmentItem', Subject: 'Call', Start: '2025-03-05T09:00:00', End: '2025-03-05T09:30:00', Categories: 'Sync To Mavincrm'}," &
                 "{Type: 'AppointmentItem', Subject: 'Lunch', Start: '2025-03-03T13:00:00', End: '2025-03-03T14:00:00'}]}"))
             Press(addIn, "Button3", category:=True)
             Dim demo As JToken = crm.Records("meetings", "name", "Demo").Single()
             Assert.Equal({ServerTime(#3/3/2025 10:00:00 AM#), ServerTime(#3/3/2025 11:00:00 AM#)}, {Field(demo, "startDateTime"), Field(demo, "endDateTime")})
+            Assert.Equal({"8", "7,9", ""}, {"Quarterly review", "Demo", "Call"}.Select(Function(n) Links(crm, n)))
             Assert.Empty(crm.Records("meetings", "name", "Lunch"))
+            Press(addIn, "Button3", category:=True)
+            Assert.Equal(4, crm.Data()("meetings").Count())
+            Assert.Equal({"Mary Jones", "John Smith; Peter Brown", ""}, Items(Of Outlook.AppointmentItem)(Outlook.OlDefaultFolders.olFolderCalendar).Take(3).Select(Function(a) a.RequiredAttendees))
         End Using
     End Sub
 
