@@ -112,10 +112,9 @@ Public Class GlobalVariables
 
 
             Else
-
+                sessionid = datas.Item("data").Item("sessionId")
+                token = datas.Item("data").Item("token")
             End If
-            sessionid = datas.Item("data").Item("sessionId")
-            token = datas.Item("data").Item("token")
 
 
         End If
@@ -161,10 +160,9 @@ Public Class GlobalVariables
 
 
         Else
-
+            sessionid = datas.Item("data").Item("sessionId")
+            token = datas.Item("data").Item("token")
         End If
-        sessionid = datas.Item("data").Item("sessionId")
-        token = datas.Item("data").Item("token")
     End Sub
 
 
@@ -263,6 +261,8 @@ Public Class GlobalVariables
             result_count = datas.Item("data").Item("totalCount")
             If result_count > 0 Then
                 result = datas.Item("data").Item("totalCount")
+                ' Only the first page of 100 accounts is returned.
+                If result > 100 Then result = 100
 
                 For i = 0 To result - 1
                     account_id = datas.item("data").item("items").item(i).item("id")
@@ -325,6 +325,8 @@ Public Class GlobalVariables
 
             If result_count > 0 Then
                 result = datas.Item("data").Item("totalCount")
+                ' Only the first page of 100 opportunities is returned.
+                If result > 100 Then result = 100
 
                 For i = 0 To result - 1
                     opp_id = datas.item("data").item("items").item(i).item("id")
@@ -470,6 +472,7 @@ Public Class GlobalVariables
         Dim objStream As IO.Stream = objResponse.GetResponseStream
         Dim Reader As New IO.StreamReader(objStream)
         Dim sResponse As String = Reader.ReadToEnd()
+        objResponse.Close()
         Dim jsonResult As Object = JsonConvert.DeserializeObject(sResponse)
         Dim Future_creds As Object
         Dim id As String
@@ -529,6 +532,7 @@ Public Class GlobalVariables
         Dim objStream As IO.Stream = objResponse.GetResponseStream
         Dim Reader As New IO.StreamReader(objStream)
         Dim sResponse As String = Reader.ReadToEnd()
+        objResponse.Close()
         Dim jsonResult As Object = JsonConvert.DeserializeObject(sResponse)
         Dim Future_creds As Object
         Dim id As String

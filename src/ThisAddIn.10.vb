@@ -59,6 +59,10 @@ Partial Public NotInheritable Class ThisAddIn
         Dim jsonresponsetask = JsonConvert.DeserializeObject(data2)
         Dim totaLtasksbrand1 = jsonresponsetask("data")("totalCount")
         Dim newstatus As String = ""
+        ' totalCount counts every match, but only the first page of 100 is returned.
+        If totaLtasksbrand1 > 100 Then
+            totaLtasksbrand1 = 100
+        End If
 
         ' totalCount drives the loop, so a count of 0 creates no tasks.
         For j As Integer = 0 To totaLtasksbrand1 - 1

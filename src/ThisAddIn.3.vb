@@ -93,8 +93,9 @@ Partial Public NotInheritable Class ThisAddIn
             Dim reminderday As String = taskstart.ToString("yyyy-MM-dd")
             Dim duedate As String = taskdue.ToString("yyyy-MM-dd")
             Dim strdueTime As String = Format(remindertime, "yyyy-MM-dd hh:mm:ss")
-            ' Results are sorted by name descending, and the update path always takes item 0.
-            part = "search[name]=" + tasksubject + "&sort=name.desc"
+            ' Results are sorted by name descending, and the update path always takes item 0. The
+            ' subject is escaped so that "&", "#" or "=" in it cannot cut or split the query.
+            part = "search[name]=" + EncodeFormValue(tasksubject) + "&sort=name.desc"
             Dim headers As New WebHeaderCollection
 
             headers.Clear()
@@ -129,10 +130,11 @@ Partial Public NotInheritable Class ThisAddIn
                 ' all fields are appended. For two new tasks A and B, createsubject becomes
                 ' "&data[0][name]=A&data[1][name]=B".
                 createcategory += "&data[" & create_count_i & "][category][call]= Call"
-                createstartdate += "&data[" & create_count_i & "][startDateTime]=" & reminderday + " 12:00:00"
-                createduedate += "&data[" & create_count_i & "][dueDateTime]=" & duedate + " 12:00:00"
-                createsubject += "&data[" & create_count_i & "][name]=" + tasksubject + ""
-                createbody += "&data[" & create_count_i & "][description]=" + taskbody + ""
+                ' Outlook's "None" date (the year 4501) is sent as no date.
+                createstartdate += "&data[" & create_count_i & "][startDateTime]=" & If(taskstart.Year = 4501, "", reminderday + " 12:00:00")
+                createduedate += "&data[" & create_count_i & "][dueDateTime]=" & If(taskdue.Year = 4501, "", duedate + " 12:00:00")
+                createsubject += "&data[" & create_count_i & "][name]=" + EncodeFormValue(tasksubject) + ""
+                createbody += "&data[" & create_count_i & "][description]=" + EncodeFormValue(taskbody) + ""
                 createstatus += "&data[" & create_count_i & "][status]=" + update_status + ""
                 createpermissiongrant += "&data[" & create_count_i & "][explicitReadWriteModelPermissions][type]="
                 create_count_i = create_count_i + 1
@@ -144,18 +146,19 @@ Partial Public NotInheritable Class ThisAddIn
                     Dim utcString As String = update_due_date_Time
 
                     ' The time part after the space in the CRM due date is reused, so updates
-                    ' change only the date. A value with no space makes utcstr(1) throw.
-                    Dim utcstr() = utcString.Split(" ")
-                    Dim timestr As String = utcstr(1)
+                    ' change only the date. A CRM task with no due date, or none with a time,
+                    ' gets 12:00:00 as a new task does.
+                    Dim utcstr() = If(utcString, "").Split(" ")
+                    Dim timestr As String = If(utcstr.Length > 1, utcstr(1), "12:00:00")
                     Dim task_id As String = jsonResponse("data")("items")(0)("id")
 
 
                     update_id += "&data[" & update_count_i & "][id]=" + task_id + ""
                     update_category += "&data[" & update_count_i & "][category][call]= Call"
-                    update_startdate += "&data[" & update_count_i & "][startDateTime]=" & reminderday + " 12:00:00"
-                    update_duedate += "&data[" & update_count_i & "][dueDateTime]=" & duedate + " " & timestr + ""
-                    update_subject_call += "&data[" & update_count_i & "][name]=" + tasksubject + ""
-                    update_body_call += "&data[" & update_count_i & "][description]=" + taskbody + ""
+                    update_startdate += "&data[" & update_count_i & "][startDateTime]=" & If(taskstart.Year = 4501, "", reminderday + " 12:00:00")
+                    update_duedate += "&data[" & update_count_i & "][dueDateTime]=" & If(taskdue.Year = 4501, "", duedate + " " & timestr + "")
+                    update_subject_call += "&data[" & update_count_i & "][name]=" + EncodeFormValue(tasksubject) + ""
+                    update_body_call += "&data[" & update_count_i & "][description]=" + EncodeFormValue(taskbody) + ""
                     update_status_call += "&data[" & update_count_i & "][status]=" + update_status + ""
 
                     update_permission_grant += "&data[" & update_count_i & "][explicitReadWriteModelPermissions][type]="

@@ -84,9 +84,11 @@ Partial Public NotInheritable Class ThisAddIn
         strMailingFaxNumber2 = ""
         strUrl5 = ""
 
-        ' The loop variable is typed ContactItem, so each item in the folder is cast to it as the
-        ' loop runs. An item of another type stops the loop with an exception.
-        For Each outlookContact In myItems
+        ' Each item in the folder is taken as a ContactItem; an item of another type, such as a
+        ' distribution list, is skipped.
+        For Each entry As Object In myItems
+            outlookContact = TryCast(entry, Outlook.ContactItem)
+            If outlookContact Is Nothing Then Continue For
             'Contacts iterator. looping all mapifolder items
             'getting contacts properties and assigning to variables.
             strFirstName = ""
@@ -216,7 +218,7 @@ Partial Public NotInheritable Class ThisAddIn
                         ctr2 = ctr2 + 1
                     End If
             End Select
-        Next outlookContact
+        Next entry
 
         Dim strCreateData As String = ""
         strCreateResults = My.Settings.ServerUrl + "/app/index.php/contacts/contact/api/create/"

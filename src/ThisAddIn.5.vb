@@ -58,11 +58,13 @@ Partial Public NotInheritable Class ThisAddIn
 
 
         ' Any exception inside the loop ends the scan here, but the meetings gathered up to that
-        ' point are still posted below.
+        ' point are still posted below, and the exception is then passed on to the caller.
+        Dim scan_failure As Exception
         Try
-            ' The loop variable is typed as AppointmentItem, so an item of another type in the
-            ' folder fails the cast and ends the scan.
-            For Each item As Microsoft.Office.Interop.Outlook.AppointmentItem In OutlookItems
+            ' An item of another type in the folder is skipped.
+            For Each entry As Object In OutlookItems
+                Dim item As Microsoft.Office.Interop.Outlook.AppointmentItem = TryCast(entry, Microsoft.Office.Interop.Outlook.AppointmentItem)
+                If item Is Nothing Then Continue For
 
                 Dim item_start As Date = item.Start
                 Dim item_end As Date = item.End
@@ -236,6 +238,7 @@ Partial Public NotInheritable Class ThisAddIn
 
             Next
         Catch ex As Exception
+            scan_failure = ex
         End Try
 
         postData_create = ""
@@ -259,6 +262,7 @@ Partial Public NotInheritable Class ThisAddIn
         Else
 
         End If
+        If scan_failure IsNot Nothing Then Throw scan_failure
         frm2.Label8.Text = ""
 
         frm2.Label8.Text = "Outlook Calender Meetings created and updated to Mavincrm"
@@ -377,8 +381,9 @@ Partial Public NotInheritable Class ThisAddIn
             If totalcount_Task < 1 Then
 
                 post_modeltype = post_modeltype & "&data[" & counter_insert & "][category][call]= Call"
-                post_create_startDTM = post_create_startDTM & "&data[" & counter_insert & "][startDateTime]=" & post_startDateTime & " 12:00:00"
-                post_create_duedate = post_create_duedate & "&data[" & counter_insert & "][dueDateTime]=" & post_dueDateTime & " 12:00:00"
+                ' Outlook's "None" date (the year 4501) is sent as no date.
+                post_create_startDTM = post_create_startDTM & "&data[" & counter_insert & "][startDateTime]=" & If(item_datebgeinn.Year = 4501, "", post_startDateTime & " 12:00:00")
+                post_create_duedate = post_create_duedate & "&data[" & counter_insert & "][dueDateTime]=" & If(item_duedate.Year = 4501, "", post_dueDateTime & " 12:00:00")
                 post_create_naame = post_create_naame & "&data[" & counter_insert & "][name]=" & EncodeFormValue(item_subject)
                 post_create_description = post_create_description & "&data[" & counter_insert & "][description]=" & EncodeFormValue(item_body)
                 post_create_state = post_create_state & "&data[" & counter_insert & "][status]=" & status_Value
@@ -392,18 +397,18 @@ Partial Public NotInheritable Class ThisAddIn
                     ' stored in the CRM. For a value ending in " 17:30:00", the Outlook due date
                     ' is sent with 17:30:00.
                     Dim itemId As String = allobjects("data")("items")(0)("dueDateTime")
-                    ' The value must contain a space; without one, index 1 does not exist and this
-                    ' throws.
-                    Dim itemId12() As String = itemId.Split(" ")
-                    Dim itemId121 As String = itemId12(1)
+                    ' A CRM task with no due date, or none with a time, gets 12:00:00 as a new
+                    ' task does.
+                    Dim itemId12() As String = If(itemId, "").Split(" ")
+                    Dim itemId121 As String = If(itemId12.Length > 1, itemId12(1), "12:00:00")
 
 
                     ' Only the first task found by name is updated.
                     Dim test_itemid As String = allobjects("data")("items")(0)("id")
                     post_update_itemid = post_update_itemid & "&data[" & counter_update & "][id]=" & test_itemid
                     post_modeltype_update = post_modeltype_update & "&data[" & counter_update & "][category][call]= Call"
-                    post_update_startDTM = post_update_startDTM & "&data[" & counter_update & "][startDateTime]=" & post_startDateTime & " 12:00:00"
-                    post_update_duedate = post_update_duedate & "&data[" & counter_update & "][dueDateTime]=" & post_dueDateTime & " " & itemId121 & ""
+                    post_update_startDTM = post_update_startDTM & "&data[" & counter_update & "][startDateTime]=" & If(item_datebgeinn.Year = 4501, "", post_startDateTime & " 12:00:00")
+                    post_update_duedate = post_update_duedate & "&data[" & counter_update & "][dueDateTime]=" & If(item_duedate.Year = 4501, "", post_dueDateTime & " " & itemId121 & "")
                     post_update_naame = post_update_naame & "&data[" & counter_update & "][name]=" & EncodeFormValue(item_subject)
                     post_update_description = post_update_description & "&data[" & counter_update & "][description]=" & EncodeFormValue(item_body)
                     post_update_state = post_update_state & "&data[" & counter_update & "][status]=" & status_Value

@@ -83,8 +83,11 @@ Partial Public NotInheritable Class ThisAddIn
         json_ = JsonConvert.DeserializeObject(responseJSON)
 
         ' totalCount is the server's count of all matches, not the number of items returned on
-        ' this page.
+        ' this page, so it is capped at the page size of 100.
         match_count = json_("data")("totalCount")
+        If match_count > 100 Then
+            match_count = 100
+        End If
 
 
         If match_count > 0 Then

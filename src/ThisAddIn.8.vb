@@ -66,6 +66,10 @@ Partial Public NotInheritable Class ThisAddIn
         Dim startDateTimeStr As String
         Dim attendeesUserName As String
         Dim totalCount = jsonObjectMeet!data!totalCount
+        ' totalCount counts every match, but only the first page of 100 is returned.
+        If totalCount > 100 Then
+            totalCount = 100
+        End If
         If totalCount > 0 Then
             For i As Integer = 0 To totalCount - 1
                 meeting_title = jsonObjectMeet!data!items(i)!name.ToString

@@ -47,7 +47,8 @@ Partial Public Class ThisAddIn
         ' filter. Find returns only the first matching task, or Nothing.
         oItem = items.Find(String.Format("[Subject]='{0}'", Replace(name, "'", "''")))
         Dim sdate As Date = Date.Parse(startDateTime)
-        Dim edate As Date = Date.Parse(endDateTime)
+        ' A CRM task with no due date gets Outlook's "None" date.
+        Dim edate As Date = If(endDateTime = "", #1/1/4501#, Date.Parse(endDateTime))
 
         If (Not oItem Is Nothing) Then
             oItem.Subject = name
@@ -79,11 +80,12 @@ Partial Public Class ThisAddIn
 
         oItem = items.Find(String.Format("[Subject]='{0}'", Replace(name, "'", "''")))
         Dim sdate As Date = Date.Parse(startDateTime)
-        Dim edate As Date = Date.Parse(endDateTime)
+        ' A CRM task with no due date gets Outlook's "None" date.
+        Dim edate As Date = If(endDateTime = "", #1/1/4501#, Date.Parse(endDateTime))
 
         If Not (oItem Is Nothing) Then
         Else
-            AddTasks(name, description, startDateTime, endDateTime, status)
+            AddTasks(name, description, sdate, edate, status)
 
 
         End If
@@ -147,7 +149,11 @@ Partial Public Class ThisAddIn
         Dim ModifiedDateTime As String
         Dim statu_id As String = ""
 
-        ' When totalCount is 0, finalcout is -1 and the loop body never runs.
+        ' totalCount counts every match, but only the first page of 100 is returned. When it is 0,
+        ' finalcout is -1 and the loop body never runs.
+        If dataCount > 100 Then
+            dataCount = 100
+        End If
         Dim finalcout As Integer = dataCount - 1
         Dim i As Integer
         For i = 0 To finalcout
@@ -235,6 +241,10 @@ Partial Public Class ThisAddIn
         Dim End_date As String
         Dim start_date As Object
         Dim status As Object
+        ' Only the first page of 100 is returned.
+        If dataCount > 100 Then
+            dataCount = 100
+        End If
         Dim finalcout As Integer = dataCount - 1
         Dim i As Integer
         Dim current As Object

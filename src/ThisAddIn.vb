@@ -13,9 +13,12 @@ Partial Public Class ThisAddIn
         GlobalVariables.mavincrmAccounts = CreateObject("Scripting.Dictionary")
         GlobalVariables.mavincrmOppertunities = CreateObject("Scripting.Dictionary")
         GlobalVariables.login_credentials(GlobalVariables.session_id, GlobalVariables.token)
-        GlobalVariables.getdatetimeserver()
-        GlobalVariables.mavincrm_accounts(GlobalVariables.mavincrmAccounts)
-        GlobalVariables.mavincrm_oppertunities(GlobalVariables.mavincrmOppertunities)
+        ' A refused login leaves no session; the server is asked again once Form2 saves a good login.
+        If GlobalVariables.session_id <> "" Then
+            GlobalVariables.getdatetimeserver()
+            GlobalVariables.mavincrm_accounts(GlobalVariables.mavincrmAccounts)
+            GlobalVariables.mavincrm_oppertunities(GlobalVariables.mavincrmOppertunities)
+        End If
         ListCategoryIDs()
         frm2 = New Form2()
         ' With no server saved, login_credentials has opened the settings window already.
@@ -101,6 +104,8 @@ Partial Public Class ThisAddIn
         Dim lastModifiedTime As Date = My.Settings.LastSyncTime
 
         For Each item In oCustomerItems
+            ' A distribution list in the category is no contact, and is skipped.
+            If Not TypeOf item Is Outlook.ContactItem Then Continue For
 
             Dim outlook_firstname As String = item.FirstName
             Dim outlook_lastname As String = item.LastName

@@ -16,6 +16,11 @@ Public Class StartTests
             Load(store)
             Dim categories = Newtonsoft.Json.Linq.JObject.Parse(File.ReadAllText(store))("Categories")
             Assert.Equal({"Sync To Mavincrm"}, categories.Select(Function(c) CStr(c("Name"))))
+            ' A password changed on the server: the add-in still starts, with no session.
+            Settings("Password") = "wrong"
+            GlobalVariables.session_id = Nothing
+            Load(store)
+            Assert.Null(GlobalVariables.session_id)
         End Using
     End Sub
 

@@ -25,7 +25,7 @@ Public Class SyncTests
     End Sub
 
     Private Shared Function Items(Of T)(ByVal folder As Outlook.OlDefaultFolders) As List(Of T)
-        Return New Outlook.Application().GetNamespace("MAPI").GetDefaultFolder(folder).Items.Cast(Of T)().ToList()
+        Return New Outlook.Application().GetNamespace("MAPI").GetDefaultFolder(folder).Items.OfType(Of T)().ToList()
     End Function
 
     ''' <summary>A local time as the CRM keeps it: moved back by the clock offset.</summary>
@@ -42,7 +42,7 @@ Public Class SyncTests
         Using crm As New Crm()
             SignIn(crm)
             Settings("LastSyncTime") = New Date(2024, 3, 1)
-            Dim addIn As ThisAddIn = Load(StoreOf("{Contacts: [" &
+            Dim addIn As ThisAddIn = Load(StoreOf("{Contacts: [{Type: 'DistListItem', DLName: 'Team'}," &
                 "{Type: 'ContactItem', FirstName: 'Ann', LastName: 'Lee', Email1Address: 'ann@x.org', MobileTelephoneNumber: '+91 98 1234', Body: 'Met in Pune & Mumbai', LastModificationTime: '2024-01-01T00:00:00'}," &
                 "{Type: 'ContactItem', FirstName: 'John', LastName: 'Smith', Email1Address: 'john.smith@acme.example.com', JobTitle: 'Head of Purchasing', LastModificationTime: '2025-01-01T00:00:00'}," &
                 "{Type: 'ContactItem', FirstName: 'Mary', LastName: 'Jones', Email1Address: 'mary.jones@globex.example.com', JobTitle: 'CEO', LastModificationTime: '2024-01-01T00:00:00'}]}"))
@@ -58,7 +58,7 @@ Public Class SyncTests
     Public Sub J4_TickedBoxPushesOnlyTheCategorizedContact()
         Using crm As New Crm()
             SignIn(crm)
-            Dim addIn As ThisAddIn = Load(StoreOf("{Contacts: [" &
+            Dim addIn As ThisAddIn = Load(StoreOf("{Contacts: [{Type: 'DistListItem', DLName: 'Team', Categories: 'Sync To Mavincrm'}," &
                 "{Type: 'ContactItem', FirstName: 'Ann', LastName: 'Lee', Email1Address: 'ann@x.org', MobileTelephoneNumber: '+91 98 1234', Categories: 'Sync To Mavincrm'}," &
                 "{Type: 'ContactItem', FirstName: 'Bob', LastName: 'Ng', Email1Address: 'bob@x.org', Categories: 'Personal'}]}"))
             Press(addIn, "Button2", category:=True)
@@ -93,7 +93,7 @@ Public Class SyncTests
     Public Sub J6_OnePressLinksEachUpdatedAndNewMeetingToItsOwnAttendeesContacts()
         Using crm As New Crm()
             SignIn(crm)
-            Dim addIn As ThisAddIn = Load(StoreOf("{Calendar: [" &
+            Dim addIn As ThisAddIn = Load(StoreOf("{Calendar: [{Type: 'MeetingItem', Subject: 'Invitation'}," &
                 "{Type: 'AppointmentItem', Subject: 'Demo', Body: 'Show the site', Location: 'Room 2', Start: '2025-03-03T10:00:00', End: '2025-03-03T11:00:00', Recipients: [{Name: 'John Smith', Address: 'john.smith@acme.example.com', Type: 1}, {Name: 'Nobody', Address: 'nobody@none.example', Type: 1}]}," &
                 "{Type: 'AppointmentItem', Subject: 'Quarterly review', Start: '2025-03-04T10:00:00', End: '2025-03-04T11:00:00', Recipients: [{Name: 'Mary Jones', Address: 'mary.jones@globex.example.com', Type: 1}]}," &
                 "{Type: 'AppointmentItem', Subject: 'Lunch', Start: '2025-03-05T12:00:00', End: '2025-03-05T13:00:00'}]}"))
@@ -146,28 +146,39 @@ Public Class SyncTests
 
     <Fact>
     Public Sub J9_TasksPushMapsTheStatusAndSendsTheBodyAsDescription()
-        Using crm As New Crm()
+        ' The CRM's "Prepare contract" has no due date.
+        Using crm As New Crm(Sub(data) data("tasks")(1)("dueDateTime") = "")
             SignIn(crm)
             Dim addIn As ThisAddIn = Load(StoreOf("{Tasks: [" &
                 "{Type: 'TaskItem', Subject: 'Call Ann', Body: 'Ask about the offer', StartDate: '2025-03-03T00:00:00', DueDate: '2025-03-05T00:00:00', Status: 1}," &
+                "{Type: 'TaskItem', Subject: 'Undated', Body: 'Some day'}," &
+                "{Type: 'TaskItem', Subject: 'Prepare contract', StartDate: '2025-03-03T00:00:00', DueDate: '2025-03-06T00:00:00', Status: 1}," &
                 "{Type: 'TaskItem', Subject: 'File report', Body: 'Q1', StartDate: '2025-03-03T00:00:00', DueDate: '2025-03-04T00:00:00', Status: 2}]}"))
             Press(addIn, "Button4")
             Dim callAnn As JToken = crm.Records("tasks", "name", "Call Ann").Single()
             Assert.Equal({"Ask about the offer", "2", "2025-03-03 12:00:00", "2025-03-05 12:00:00"}, {"description", "status", "startDateTime", "dueDateTime"}.Select(Function(f) Field(callAnn, f)))
             Assert.Equal("5", Field(crm.Records("tasks", "name", "File report").Single(), "status"))
+            ' Outlook's "None" dates go as no date, and come back as none.
+            Assert.Equal({"", ""}, {"startDateTime", "dueDateTime"}.Select(Function(f) Field(crm.Records("tasks", "name", "Undated").Single(), f)))
+            Assert.Equal(#1/1/4501#, Items(Of Outlook.TaskItem)(Outlook.OlDefaultFolders.olFolderTasks)(1).DueDate)
+            Assert.Equal("2025-03-06 12:00:00", Field(crm.Records("tasks", "id", "13").Single(), "dueDateTime"))
         End Using
     End Sub
 
     <Fact>
-    Public Sub J10_TickedBoxPushesOnlyTheCategorizedTask()
-        Using crm As New Crm()
+    Public Sub J10_TickedBoxPushesOnlyTheCategorizedTasksAsWritten()
+        Using crm As New Crm(Sub(data) data("tasks")(1)("dueDateTime") = "")
             SignIn(crm)
             Dim addIn As ThisAddIn = Load(StoreOf("{Tasks: [" &
                 "{Type: 'TaskItem', Subject: 'Call Ann', Body: 'Ask about the offer', StartDate: '2025-03-03T00:00:00', DueDate: '2025-03-05T00:00:00', Status: 3, Categories: 'Sync To Mavincrm'}," &
+                "{Type: 'TaskItem', Subject: 'R&D #1 = plan', Body: '50% done & more', Categories: 'Sync To Mavincrm'}," &
+                "{Type: 'TaskItem', Subject: 'Prepare contract', StartDate: '2025-03-03T00:00:00', DueDate: '2025-03-06T00:00:00', Status: 1, Categories: 'Sync To Mavincrm'}," &
                 "{Type: 'TaskItem', Subject: 'Buy milk', StartDate: '2025-03-03T00:00:00', DueDate: '2025-03-03T00:00:00'}]}"))
             Press(addIn, "Button4", category:=True)
             Dim callAnn As JToken = crm.Records("tasks", "name", "Call Ann").Single()
             Assert.Equal({"Ask about the offer", "3", "2025-03-05 12:00:00"}, {"description", "status", "dueDateTime"}.Select(Function(f) Field(callAnn, f)))
+            Assert.Equal({"50% done & more", "", ""}, {"description", "startDateTime", "dueDateTime"}.Select(Function(f) Field(crm.Records("tasks", "name", "R&D #1 = plan").Single(), f)))
+            Assert.Equal("2025-03-06 12:00:00", Field(crm.Records("tasks", "id", "13").Single(), "dueDateTime"))
             Assert.Empty(crm.Records("tasks", "name", "Buy milk"))
         End Using
     End Sub
@@ -186,6 +197,31 @@ Public Class SyncTests
             Assert.Equal({Outlook.OlTaskStatus.olTaskNotStarted, Outlook.OlTaskStatus.olTaskInProgress}, tasks.Select(Function(t) t.Status).ToArray())
             Assert.Equal({"Support contract draft", "2024-05-20 12:00"}, {tasks(1).Body, tasks(1).DueDate.ToString("yyyy-MM-dd HH:mm")})
             Assert.Equal(2, crm.Data()("tasks").Count())
+        End Using
+    End Sub
+
+    ' 101 more of each kind than the sample: start-up and the pulls read the one page of 100 they ask for.
+    <Fact>
+    Public Sub J1_J5_J8_J11_MoreThanAPageOfRecordsLoadsAndPullsTheFirstPage()
+        Using crm As New Crm(Sub(data)
+                                 For n As Integer = 1 To 101
+                                     Dim stamp = {New JProperty("createdDateTime", "2025-01-01 08:00:00"), New JProperty("modifiedDateTime", "2025-01-01 08:00:00")}
+                                     data("accounts").Last.AddAfterSelf(New JObject(New JProperty("id", CStr(1000 + n)), New JProperty("name", "Account " & n)))
+                                     data("opportunities").Last.AddAfterSelf(New JObject(New JProperty("id", CStr(2000 + n)), New JProperty("name", "Deal " & n), New JProperty("account", New JObject(New JProperty("id", CStr(1000 + n))))))
+                                     data("contacts").Last.AddAfterSelf(New JObject(New JProperty("id", CStr(3000 + n)), New JProperty("lastName", "Bulk " & n), New JProperty("primaryEmail", New JObject(New JProperty("emailAddress", "c" & n & "@bulk.example"))), New JProperty("state", New JObject(New JProperty("id", "5"))), stamp))
+                                     data("meetings").Last.AddAfterSelf(New JObject(New JProperty("id", CStr(4000 + n)), New JProperty("name", "Meeting " & n), New JProperty("startDateTime", "2025-01-01 10:00:00"), New JProperty("endDateTime", "2025-01-01 11:00:00"), New JProperty("category", New JObject(New JProperty("value", "Meeting"))), stamp))
+                                     data("tasks").Last.AddAfterSelf(New JObject(New JProperty("id", CStr(5000 + n)), New JProperty("name", "Task " & n), New JProperty("dueDateTime", "2025-01-02 10:00:00"), New JProperty("status", "1"), stamp))
+                                 Next
+                             End Sub)
+            SignIn(crm)
+            Dim addIn As ThisAddIn = Load(StoreOf("{}"))
+            Assert.Equal({100, 100}, {GlobalVariables.mavincrmAccounts.Count, GlobalVariables.mavincrmOppertunities.Count})
+            Press(addIn, "Button2")
+            Press(addIn, "Button3")
+            Press(addIn, "Button4")
+            Assert.Equal(100, Items(Of Outlook.ContactItem)(Outlook.OlDefaultFolders.olFolderContacts).Count)
+            Assert.Equal(100, Items(Of Outlook.AppointmentItem)(Outlook.OlDefaultFolders.olFolderCalendar).Count)
+            Assert.Equal(100, Items(Of Outlook.TaskItem)(Outlook.OlDefaultFolders.olFolderTasks).Count)
         End Using
     End Sub
 End Class

@@ -19,9 +19,15 @@ Public NotInheritable Class Crm
     Public ReadOnly DataPath As String = Path.GetTempFileName()
     Private ReadOnly server As Process
 
-    Public Sub New()
+    ''' <summary>Starts the server; edit, when given, changes the sample data before it is read.</summary>
+    Public Sub New(Optional ByVal edit As Action(Of JObject) = Nothing)
         Dim bin As String = AppDomain.CurrentDomain.BaseDirectory
         File.Copy(Path.Combine(bin, "sample-data.json"), DataPath, True)
+        If edit IsNot Nothing Then
+            Dim sample As JObject = Data()
+            edit(sample)
+            File.WriteAllText(DataPath, sample.ToString())
+        End If
         Dim port As Integer = FreePort()
         Url = "http://127.0.0.1:" & port
         server = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(bin, "CrmServer.exe") & """ " & port & " """ & DataPath & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})

@@ -418,6 +418,22 @@ Namespace Microsoft.Office.Interop.Outlook
         End Property
     End Class
 
+    ''' <summary>A distribution list: a named group of addresses kept among the contacts.</summary>
+    <JsonObject(MemberSerialization.OptIn)>
+    Public Class DistListItem
+        Inherits ItemBase
+
+        Public Sub New()
+            MessageClass = "IPM.DistList"
+        End Sub
+
+        Friend Overrides Function DefaultFolder() As OlDefaultFolders
+            Return OlDefaultFolders.olFolderContacts
+        End Function
+
+        <JsonProperty> Public Property DLName As String = ""
+    End Class
+
     ''' <summary>Type is 1 for To (a required attendee), 2 for CC (optional), 3 for BCC (resource).</summary>
     <JsonObject(MemberSerialization.OptIn)>
     Public Class Recipient

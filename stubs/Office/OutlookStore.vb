@@ -11,8 +11,8 @@
 '     "Calendar": [ ... ], "Contacts": [ ... ], "Tasks": [ ... ]
 '   }
 ' }
-' Each item is an object whose "Type" is ContactItem, AppointmentItem, TaskItem, MailItem or
-' MeetingItem, followed by its properties under their Outlook names (EntryID, Subject, Body,
+' Each item is an object whose "Type" is ContactItem, AppointmentItem, TaskItem, MailItem,
+' MeetingItem or DistListItem, followed by its properties under their Outlook names (EntryID, Subject, Body,
 ' Categories, LastModificationTime, MessageClass, ...), "Recipients": [ { "Name", "Address", "Type" } ]
 ' and "Attachments": [ { "FileName", "DisplayName", "Position", "Data" (the bytes, base64) } ].
 ' Dates are local times (ISO 8601; a time without offset is read as local).
@@ -92,6 +92,7 @@ Namespace Microsoft.Office.Interop.Outlook
                 Case "TaskItem" : Return New TaskItem()
                 Case "MailItem" : Return New MailItem()
                 Case "MeetingItem" : Return New MeetingItem()
+                Case "DistListItem" : Return New DistListItem()
             End Select
             Throw New InvalidDataException("Unknown item type in the store: " & type)
         End Function
