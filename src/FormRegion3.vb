@@ -11,8 +11,7 @@ Partial Public Class FormRegion3
 
     ''' <summary>
     ''' Shared by every open region. IsDisplayedForItem raises FormRegionInitializing for each item
-    ''' Outlook checks, so these hold the values of the last mail item checked, which is not
-    ''' necessarily the one shown.
+    ''' Outlook checks, so a region that is shown sets them again from its own item.
     ''' </summary>
     Public Shared new_subject As Object
     Public Shared last_modi As Object
@@ -53,6 +52,14 @@ Partial Public Class FormRegion3
 
     Private Sub FormRegion3_FormRegionShowing(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.FormRegionShowing
 
+        ' The values are this region's own mail's; another item has none.
+        Dim mailItem As Outlook.MailItem = TryCast(OutlookItem, Outlook.MailItem)
+        new_subject = Nothing
+        last_modi = Nothing
+        If mailItem IsNot Nothing Then
+            new_subject = mailItem.Subject
+            last_modi = mailItem.LastModificationTime
+        End If
         ' Shows the item's last modification time beside the "Last uploaded" label.
         Label9.Text = last_modi
         ' Accounts are fetched once and kept in the global collection for later regions.
@@ -254,9 +261,10 @@ Partial Public Class FormRegion3
                         counter_insert = counter_insert + 1
                     Next
                 Next
-                ' Expects the account to have at least one opportunity; setting index 0 on an
-                ' empty list throws.
-                ComboBox2.SelectedIndex = selected_index_cmbx2
+                ' An account with no opportunity in the list leaves nothing to select.
+                If ComboBox2.Items.Count > 0 Then
+                    ComboBox2.SelectedIndex = selected_index_cmbx2
+                End If
             End If
         End If
 
@@ -495,6 +503,10 @@ Partial Public Class FormRegion3
                             create_outlook_email_in_mavincrm_as_onversation_with_attachment(session_id, token, postData_conversation, sUrl_conversation, counter_insert)
 
                         Next
+                        ' The closing post below goes to the new conversation itself, so it neither
+                        ' creates it again nor links its last file twice.
+                        sUrl_conversation = My.Settings.ServerUrl & "/app/index.php/api/Conversation/api/CustomUpdate/"
+                        postData_conversation = "data[0][id]=" & inserted_id
 
                     End If
                     ' Runs on both paths after the branch above. It posts the last body to the

@@ -427,8 +427,9 @@ Partial Public Class Ribbon1
         End If
         objMsg = Nothing
         MsgBox("Conversation Created or updated")
-        ' False is passed as the close mode. It converts to 0, the value of olSave.
-        objApp.ActiveWindow.Close(False)
+        ' False is passed as the close mode. It converts to 0, the value of olSave. Only a mail's
+        ' window is closed: the explorer is Outlook's main window, and its Close takes no mode.
+        If TypeName(objApp.ActiveWindow) = "Inspector" Then objApp.ActiveWindow.Close(False)
     End Sub
 
     ''' <summary>

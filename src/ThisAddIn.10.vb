@@ -206,6 +206,9 @@ OlCategoryColor.olCategoryColorDarkPurple, OlCategoryShortcutKey.olCategoryShort
 
         End If
 
+        ' With no mail open there is nothing to copy, and nothing is sent.
+        If recipients Is Nothing Then Return oRes
+
         app = New Outlook.Application
         nspace = app.GetNamespace("MAPI")
         nspace.Logon(missing, missing, False, False)
@@ -253,7 +256,7 @@ OlCategoryColor.olCategoryColorDarkPurple, OlCategoryShortcutKey.olCategoryShort
                     olAttachmentName = att.FileName
                     olAttachmentName = System.IO.Path.GetFileName(olAttachmentName.Replace(" ", ""))
                     Dim oFile As String = "C:\" & "Mavincrm_outlook_attachments" & "\" & olAttachmentName
-                    Dim oDispName As String = olAttachmentdisplayename
+                    Dim oDispName As String = att.DisplayName
 
                     ' The position sits just past the end of the body text; a 120-character body
                     ' gives 121. oPosition is a String, and "+ 1" converts it to a number.
@@ -311,8 +314,7 @@ OlCategoryColor.olCategoryColorDarkPurple, OlCategoryShortcutKey.olCategoryShort
         Dim postheader_customupload_image As StringBuilder = New StringBuilder()
         postheader_customupload_image.AppendLine("--" & boundary)
         postheader_customupload_image.Append("Content-Disposition: form-data; name=""file_contents"";")
-        postheader_customupload_image.AppendFormat("filename=" & filename, _
-                                   System.IO.Path.GetFileName(filepath))
+        postheader_customupload_image.AppendFormat("filename={0}", filename)
         postheader_customupload_image.AppendLine()
         postheader_customupload_image.AppendLine("Content-Type: application/octet-stream")
         postheader_customupload_image.AppendLine()

@@ -9,15 +9,17 @@ Public Class MailTests
 
     ''' <summary>
     ''' The add-in started over a store holding one mail in the folder (Drafts: being written; Inbox:
-    ''' received), with the attachment "Offer.txt", to a CRM user and a CRM contact, copied to a stranger.
+    ''' received), with its attachments ("file|display name;..." of the offer), to a CRM user and a CRM
+    ''' contact, copied to a stranger.
     ''' </summary>
-    Private Function LoadWithMail(ByVal folder As String, ByVal subject As String) As ThisAddIn
+    Private Function LoadWithMail(ByVal folder As String, ByVal subject As String, Optional ByVal attachments As String = "Offer.txt|Offer.txt") As ThisAddIn
         Dim storePath As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".json")
         File.WriteAllText(storePath, "{Folders: {'" & folder & "': [{Type: 'MailItem', Subject: '" & subject & "', Body: 'Dear all, the offer is attached.', " &
             "Sent: " & (folder = "Inbox").ToString().ToLower() & ", SenderEmailAddress: 'john.smith@acme.example.com', SenderEmailType: 'SMTP', " &
             "Recipients: [{Name: 'Sam Super', Address: 'super@example.com', Type: 1}, {Name: 'John Smith', Address: 'john.smith@acme.example.com', Type: 1}, " &
             "{Name: 'stranger@example.net', Address: 'stranger@example.net', Type: 2}], " &
-            "Attachments: [{FileName: 'Offer.txt', DisplayName: 'Offer.txt', Data: '" & Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(offer)) & "'}]}]}}")
+            "Attachments: [" & String.Join(", ", attachments.Split({";"c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(a) "{FileName: '" & a.Split("|"c)(0) & "', DisplayName: '" & a.Split("|"c)(1) & "', " &
+            "Data: '" & Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(offer)) & "'}")) & "]}]}}")
         Dim addIn As ThisAddIn = Load(storePath)
         Host.Host.Errors.Clear()
         Return addIn
@@ -86,6 +88,21 @@ Public Class MailTests
     End Sub
 
     <Fact>
+    Public Sub J12_SendMailCopiesEachAttachmentUnderItsOwnNameAndSendsNothingWithoutAnOpenMail()
+        Using crm As New Crm()
+            SignIn(crm)
+            Dim addIn As ThisAddIn = LoadWithMail("Drafts", "Globex rollout offer", "Offer.txt|Offer.txt;Terms.txt|Terms and conditions")
+            ThisAddIn.SendMail()
+            Assert.Empty(Folder("Sent Items"))
+            Dim region As FormRegion3 = Nothing
+            Dim window As Form = Open(addIn, "Drafts", region)
+            ThisAddIn.SendMail()
+            Assert.Equal({"Offer.txt", "Terms and conditions"}, Folder("Sent Items").Single().Attachments.Cast(Of Outlook.Attachment)().Select(Function(a) a.DisplayName))
+            window.Close()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub J12_StoredSubjectRelinksTheConversationAndAReplyAddsTheComment()
         Using crm As New Crm()
             SignIn(crm)
@@ -140,6 +157,34 @@ Public Class MailTests
             boxes(0).SelectedIndex = boxes(0).FindStringExact("Globex Ltd")
             Assert.Equal({"Globex CRM rollout"}, boxes(1).Items.Cast(Of Object)().Select(Function(o) o.ToString()))
             window.Close()
+            ' A task opened next shows nothing of the mail before it.
+            Dim task As Outlook.TaskItem = New Outlook.Application().CreateItem(Outlook.OlItemType.olTaskItem)
+            task.Subject = "Call John"
+            task.Save()
+            window = Host.Host.OpenInspector(addIn, task)
+            window.Show()
+            region = window.Controls.OfType(Of FormRegion3)().Single()
+            Assert.Equal({"", ""}, {Find(Of Label)(region, "Label9").Text, Find(Of ComboBox)(region, "ComboBox1").Text})
+            window.Close()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J13_J14_StoredConversationOfAClientWithNoOpportunityOpensAndUploads()
+        Using crm As New Crm(Sub(data)
+                                 data("accounts").Last.AddAfterSelf(New JObject(New JProperty("id", "50"), New JProperty("name", "Lonely Ltd")))
+                                 data("conversations")(0)("conversationItems") = New JArray(New JObject(New JProperty("modelClassName", "Account"), New JProperty("modelId", "50")))
+                             End Sub)
+            SignIn(crm)
+            Dim region As FormRegion3 = Nothing
+            Dim window As Form = Open(LoadWithMail("Inbox", "Website relaunch offer"), "Inbox", region)
+            Assert.Empty(Host.Host.Errors)
+            Assert.Equal({"Lonely Ltd", ""}, {Find(Of ComboBox)(region, "ComboBox1").Text, Find(Of ComboBox)(region, "ComboBox2").Text})
+            Pick(region, "Globex Ltd", "Globex CRM rollout")
+            Dim upload As Button = Find(Of Button)(region, "Button1")
+            Assert.Equal({"Conversation updated"}, Answer(AddressOf upload.PerformClick))
+            Assert.Empty(Host.Host.Errors)
+            Assert.Equal({"Account 3", "Opportunity 6"}, Links(crm.Records("conversations", "id", "14").Single()))
         End Using
     End Sub
 
@@ -166,6 +211,12 @@ Public Class MailTests
             Assert.Equal({"Conversation updated"}, Answer(AddressOf upload.PerformClick))
             Assert.Empty(Host.Host.Errors)
             Assert.Equal({"Account 3", "Opportunity 6"}, Links(crm.Records("conversations", "id", "14").Single()))
+
+            window = Open(LoadWithMail("Inbox", "Globex kickoff", ""), "Inbox", region)
+            Pick(region, "Globex Ltd", "Globex CRM rollout")
+            upload = Find(Of Button)(region, "Button1")
+            Assert.Equal({"Conversation updated"}, Answer(AddressOf upload.PerformClick))
+            Assert.Single(crm.Records("conversations", "subject", "Globex kickoff"))
             ' Every request closed what it opened: the server still answers.
             Assert.True(ThisAddIn.CheckForInternetConnection())
         End Using
