@@ -477,9 +477,9 @@ Partial Public NotInheritable Class ThisAddIn
             For i As Integer = 0 To cnt - 1
 
 
-                ' primaryEmail, primaryAddress and title are read as nested objects, so each item
-                ' must carry them for these chained lookups to work.
-                email1address = objbuskout("data")("items")(i)("primaryEmail")("emailAddress").ToString()
+                ' primaryEmail, primaryAddress and title are nested objects, read by path: one that
+                ' is missing or null gives empty values.
+                email1address = objbuskout("data")("items")(i).SelectToken("primaryEmail.emailAddress") & ""
 
                 firstName = objbuskout("data")("items")(i)("firstName").ToString()
                 lastName = objbuskout("data")("items")(i)("lastName").ToString()
@@ -487,17 +487,17 @@ Partial Public NotInheritable Class ThisAddIn
                 MobileTelephoneNumber = objbuskout("data")("items")(i)("mobilePhone").ToString()
                 BusinessTelephoneNumber = objbuskout("data")("items")(i)("officePhone").ToString()
 
-                MailingAddressStreet = objbuskout("data")("items")(i)("primaryAddress")("street1").ToString()
-                MailingAddressCity = objbuskout("data")("items")(i)("primaryAddress")("city").ToString()
-                MailingAddressState = objbuskout("data")("items")(i)("primaryAddress")("state").ToString()
+                MailingAddressStreet = objbuskout("data")("items")(i).SelectToken("primaryAddress.street1") & ""
+                MailingAddressCity = objbuskout("data")("items")(i).SelectToken("primaryAddress.city") & ""
+                MailingAddressState = objbuskout("data")("items")(i).SelectToken("primaryAddress.state") & ""
 
                 CompanyName = objbuskout("data")("items")(i)("companyName").ToString()
                 WebPage = objbuskout("data")("items")(i)("website").ToString()
                 HomeFaxNumber = objbuskout("data")("items")(i)("officeFax").ToString()
-                MailingAddressPostalCode = objbuskout("data")("items")(i)("primaryAddress")("postalCode").ToString()
-                MailingAddressCountry = objbuskout("data")("items")(i)("primaryAddress")("country").ToString()
+                MailingAddressPostalCode = objbuskout("data")("items")(i).SelectToken("primaryAddress.postalCode") & ""
+                MailingAddressCountry = objbuskout("data")("items")(i).SelectToken("primaryAddress.country") & ""
                 ' The title is taken from its "value" member, not read as a plain string.
-                Title = objbuskout("data")("items")(i)("title")("value").ToString()
+                Title = objbuskout("data")("items")(i).SelectToken("title.value") & ""
                 Body = objbuskout("data")("items")(i)("description").ToString()
                 JobTitle = objbuskout("data")("items")(i)("jobTitle").ToString()
 

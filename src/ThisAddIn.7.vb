@@ -99,22 +99,22 @@ Partial Public NotInheritable Class ThisAddIn
                 Dim createdDate_ As String
                 Dim modifiedDate_ As String
 
-                email_ = json_("data")("items")(CI)("primaryEmail")("emailAddress").ToString
+                email_ = json_("data")("items")(CI).SelectToken("primaryEmail.emailAddress") & ""
                 createdDate_ = json_("data")("items")(CI)("firstName").ToString
                 modifiedDate_ = json_("data")("items")(CI)("lastName").ToString
                 Dim cell_phone = json_("data")("items")(CI)("mobilePhone").ToString
                 Dim office_phone = json_("data")("items")(CI)("officePhone").ToString
-                Dim address_cont1 = json_("data")("items")(CI)("primaryAddress")("street1").ToString
-                Dim city = json_("data")("items")(CI)("primaryAddress")("city").ToString
-                Dim state = json_("data")("items")(CI)("primaryAddress")("state").ToString
+                Dim address_cont1 = json_("data")("items")(CI).SelectToken("primaryAddress.street1") & ""
+                Dim city = json_("data")("items")(CI).SelectToken("primaryAddress.city") & ""
+                Dim state = json_("data")("items")(CI).SelectToken("primaryAddress.state") & ""
                 Dim accountName = json_("data")("items")(CI)("companyName").ToString
                 Dim website = json_("data")("items")(CI)("website").ToString
                 Dim fax = json_("data")("items")(CI)("officeFax").ToString
-                Dim postal_code = json_("data")("items")(CI)("primaryAddress")("postalCode").ToString
-                Dim country = json_("data")("items")(CI)("primaryAddress")("country").ToString
+                Dim postal_code = json_("data")("items")(CI).SelectToken("primaryAddress.postalCode") & ""
+                Dim country = json_("data")("items")(CI).SelectToken("primaryAddress.country") & ""
 
 
-                Dim Source = json_("data")("items")(CI)("title")("value").ToString
+                Dim Source = json_("data")("items")(CI).SelectToken("title.value") & ""
 
                 Dim owner_idi = json_("data")("items")(CI)("description").ToString
 

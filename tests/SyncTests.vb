@@ -69,18 +69,21 @@ Public Class SyncTests
 
     <Fact>
     Public Sub J5_ContactsPullUpdatesTheContactOfThatAddressAndCreatesTheMissingOnesOnce()
-        Using crm As New Crm()
+        ' Nora has no e-mail, address or title: the CRM gives those as null.
+        Using crm As New Crm(Sub(data) data("contacts").Last.AddAfterSelf(JObject.Parse("{id: '60', firstName: 'Nora', lastName: 'Null', primaryEmail: null, primaryAddress: null, title: null, state: {id: '5'}, modifiedDateTime: '2025-01-01 08:00:00'}")))
             SignIn(crm)
+            Settings("LastSyncTime") = New Date(2000, 1, 1)
             ' A fresh profile; John is left out of the push (not in the category), so the CRM's older
             ' change to him comes back.
             Dim addIn As ThisAddIn = Load(StoreOf("{Contacts: [{Type: 'ContactItem', FirstName: 'John', LastName: 'Smith', Email1Address: 'john.smith@acme.example.com', MobileTelephoneNumber: 'old'}]}"))
             Press(addIn, "Button2", category:=True)
             Press(addIn, "Button2", category:=True)
             Dim contacts As List(Of Outlook.ContactItem) = Items(Of Outlook.ContactItem)(Outlook.OlDefaultFolders.olFolderContacts)
-            Assert.Equal({"john.smith@acme.example.com", "mary.jones@globex.example.com", "peter.brown@example.org"}, contacts.Select(Function(c) c.Email1Address))
+            Assert.Equal({"john.smith@acme.example.com", "mary.jones@globex.example.com", "peter.brown@example.org", ""}, contacts.Select(Function(c) c.Email1Address))
+            Assert.Equal({"Nora", "Null", "", ""}, {contacts(3).FirstName, contacts(3).LastName, contacts(3).MailingAddressCity, contacts(3).Title})
             Assert.Equal("+1 555 0101", contacts(0).MobileTelephoneNumber)
             Assert.Equal({"Mary", "Jones", "London", "Ms.", "CTO"}, {contacts(1).FirstName, contacts(1).LastName, contacts(1).MailingAddressCity, contacts(1).Title, contacts(1).JobTitle})
-            Assert.Equal(3, crm.Data()("contacts").Count())
+            Assert.Equal(4, crm.Data()("contacts").Count())
         End Using
     End Sub
 
