@@ -99,7 +99,12 @@ Public Class GlobalVariables
             request.Method = "POST"
             request.Accept = "application/json"
 
-            response = request.GetResponse
+            Try
+                response = request.GetResponse
+            Catch ex As WebException
+                ' A server out of reach gives no session, as a refused login does.
+                Exit Sub
+            End Try
 
             responseString = ""
             Using sr As New StreamReader((response.GetResponseStream))

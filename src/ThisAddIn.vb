@@ -13,7 +13,8 @@ Partial Public Class ThisAddIn
         GlobalVariables.mavincrmAccounts = CreateObject("Scripting.Dictionary")
         GlobalVariables.mavincrmOppertunities = CreateObject("Scripting.Dictionary")
         GlobalVariables.login_credentials(GlobalVariables.session_id, GlobalVariables.token)
-        ' A refused login leaves no session; the server is asked again once Form2 saves a good login.
+        ' A refused login, or a server out of reach, leaves no session; the server is asked again once
+        ' Form2 saves a good login.
         If GlobalVariables.session_id <> "" Then
             GlobalVariables.getdatetimeserver()
             GlobalVariables.mavincrm_accounts(GlobalVariables.mavincrmAccounts)

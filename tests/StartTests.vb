@@ -21,6 +21,10 @@ Public Class StartTests
             GlobalVariables.session_id = Nothing
             Load(store)
             Assert.Null(GlobalVariables.session_id)
+            ' Started with the server out of reach: the same.
+            Settings("ServerUrl") = "http://127.0.0.1:" & Crm.FreePort()
+            Load(store)
+            Assert.Null(GlobalVariables.session_id)
         End Using
     End Sub
 
