@@ -31,7 +31,12 @@ Public Class MailTests
 
     ''' <summary>The folder's first mail opened in the host's inspector window, shown; its form region.</summary>
     Private Function Open(ByVal addIn As ThisAddIn, ByVal folderName As String, ByRef region As FormRegion3) As Form
-        Dim window As Form = Host.Host.OpenInspector(addIn, Folder(folderName)(0))
+        Return Open(addIn, CObj(Folder(folderName)(0)), region)
+    End Function
+
+    ''' <summary>The item opened in the host's inspector window, shown; its form region.</summary>
+    Private Function Open(ByVal addIn As ThisAddIn, ByVal item As Object, ByRef region As FormRegion3) As Form
+        Dim window As Form = Host.Host.OpenInspector(addIn, item)
         window.Show()
         region = window.Controls.OfType(Of FormRegion3)().Single()
         Return window
@@ -161,9 +166,7 @@ Public Class MailTests
             Dim task As Outlook.TaskItem = New Outlook.Application().CreateItem(Outlook.OlItemType.olTaskItem)
             task.Subject = "Call John"
             task.Save()
-            window = Host.Host.OpenInspector(addIn, task)
-            window.Show()
-            region = window.Controls.OfType(Of FormRegion3)().Single()
+            window = Open(addIn, task, region)
             Assert.Equal({"", ""}, {Find(Of Label)(region, "Label9").Text, Find(Of ComboBox)(region, "ComboBox1").Text})
             window.Close()
         End Using
