@@ -46,8 +46,8 @@ Partial Public Class Ribbon1
         End If
     End Sub
     ''' <summary>
-    ''' Returns the sender address of the first selected explorer item, and only when the active
-    ''' window is an inspector and the sender is not an Exchange user. In every other case it
+    ''' Returns the sender address of the item open in the active inspector, and only when the
+    ''' active window is an inspector and the sender is not an Exchange user. In every other case it
     ''' returns Nothing.
     ''' </summary>
     Public Function GetCurrentItem() As Object
@@ -59,8 +59,7 @@ Partial Public Class Ribbon1
         objNS = objApp.Session
 
         If TypeName(objApp.ActiveWindow) = "Inspector" Then
-            ' Outlook collections start at 1, so Item(1) is the first selected item.
-            objMsg = objApp.ActiveExplorer.Selection.Item(1)
+            objMsg = objApp.ActiveInspector.CurrentItem
             If TypeName(objMsg) = "MailItem" Then
                 ' Check for Exchange
                 If objMsg.SenderEmailType = "EX" Then
