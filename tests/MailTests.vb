@@ -65,7 +65,7 @@ Public Class MailTests
     End Function
 
     <Fact>
-    Public Sub J12_SendArchivesTheMailCreatesTheConversationAndClosesTheWindow()
+    Public Sub SendArchivesTheMailCreatesTheConversationAndClosesTheWindow()
         Using crm As New Crm()
             SignIn(crm)
             Dim addIn As ThisAddIn = LoadWithMail("Drafts", "Globex rollout offer")
@@ -93,7 +93,7 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub J12_SendMailCopiesEachAttachmentUnderItsOwnNameAndSendsNothingWithoutAnOpenMail()
+    Public Sub SendMailCopiesEachAttachmentUnderItsOwnNameAndSendsNothingWithoutAnOpenMail()
         Using crm As New Crm()
             SignIn(crm)
             Dim addIn As ThisAddIn = LoadWithMail("Drafts", "Globex rollout offer", "Offer.txt|Offer.txt;Terms.txt|Terms and conditions")
@@ -108,7 +108,7 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub J12_StoredSubjectRelinksTheConversationAndAReplyAddsTheComment()
+    Public Sub StoredSubjectRelinksTheConversationAndAReplyAddsTheComment()
         Using crm As New Crm()
             SignIn(crm)
             For Each mail In {"Website relaunch offer|Globex Ltd|Globex CRM rollout", "RE: Website relaunch offer|Acme Corporation|Acme support contract"}
@@ -129,7 +129,7 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub J12_TickedBoxWithoutClientShowsTheMandatoryFieldsAndSendsNothing()
+    Public Sub TickedBoxWithoutClientShowsTheMandatoryFieldsAndSendsNothing()
         Using crm As New Crm()
             SignIn(crm)
             Dim addIn As ThisAddIn = LoadWithMail("Drafts", "Globex rollout offer")
@@ -146,7 +146,7 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub J13_RegionPreselectsTheStoredConversationAndListsThePickedClientsOpportunities()
+    Public Sub RegionPreselectsTheStoredConversationAndListsThePickedClientsOpportunities()
         Using crm As New Crm()
             SignIn(crm)
             Dim addIn As ThisAddIn = LoadWithMail("Inbox", "Website relaunch offer")
@@ -173,7 +173,7 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub J13_J14_StoredConversationOfAClientWithNoOpportunityOpensAndUploads()
+    Public Sub StoredConversationOfAClientWithNoOpportunityOpensAndUploads()
         Using crm As New Crm(Sub(data)
                                  data("accounts").Last.AddAfterSelf(New JObject(New JProperty("id", "50"), New JProperty("name", "Lonely Ltd")))
                                  data("conversations")(0)("conversationItems") = New JArray(New JObject(New JProperty("modelClassName", "Account"), New JProperty("modelId", "50")))
@@ -192,7 +192,7 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub J14_UploadCreatesTheConversationWithTheFileAndRelinksAnExistingOne()
+    Public Sub UploadCreatesTheConversationWithTheFileAndRelinksAnExistingOne()
         Using crm As New Crm()
             SignIn(crm)
             Dim addIn As ThisAddIn = LoadWithMail("Inbox", "Globex rollout offer")
@@ -225,7 +225,7 @@ Public Class MailTests
         End Using
     End Sub
     <Fact>
-    Public Sub J16_SecurableIdsOfAnAccountAndAnOpportunity()
+    Public Sub SecurableIdsOfAnAccountAndAnOpportunity()
         Using crm As New Crm()
             SignIn(crm)
             Load(NewStore())
@@ -236,7 +236,7 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub J17_RibbonShowsTheMailsSubjectAndEntryIdAndGivesTheSelectionsSender()
+    Public Sub RibbonShowsTheMailsSubjectAndEntryIdAndGivesTheSelectionsSender()
         Using crm As New Crm()
             SignIn(crm)
             Dim addIn As ThisAddIn = LoadWithMail("Inbox", "Globex rollout offer")
@@ -250,7 +250,7 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub J18_ButtonsWithTheServerUnreachableAskToRetryAndSendNothing()
+    Public Sub ButtonsWithTheServerUnreachableAskToRetryAndSendNothing()
         Using crm As New Crm()
             SignIn(crm)
             Dim region As FormRegion3 = Nothing

@@ -5,7 +5,7 @@ Imports OutlookAddIn2
 Public Class StartTests
 
     <Fact>
-    Public Sub J1_StartUpLogsInLoadsAccountsAndCreatesTheCategoryOnce()
+    Public Sub StartUpLogsInLoadsAccountsAndCreatesTheCategoryOnce()
         Using crm As New Crm()
             SignIn(crm)
             Dim store As String = NewStore()
@@ -29,7 +29,7 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub J2_SaveStoresTheSettingsOnlyWhenTheServerAcceptsTheLogin()
+    Public Sub SaveStoresTheSettingsOnlyWhenTheServerAcceptsTheLogin()
         Using crm As New Crm()
             SignIn(crm)
             Settings("ServerUrl") = ""
@@ -55,7 +55,7 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub J18_ConnectionCheckTellsWhetherTheServerAnswers()
+    Public Sub ConnectionCheckTellsWhetherTheServerAnswers()
         Using crm As New Crm()
             SignIn(crm)
             Assert.True(ThisAddIn.CheckForInternetConnection())
@@ -65,7 +65,7 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub J15_RepliesParseIntoTypedModels()
+    Public Sub RepliesParseIntoTypedModels()
         Dim contact = Convert_to_Json.Convert_contact_To_Json("{""status"":""SUCCESS"",""data"":{""totalCount"":3,""items"":[{""id"":7,""firstName"":""Ann"",""primaryEmail"":{""emailAddress"":""ann@x.org""},""primaryAddress"":{""city"":""Pune""},""title"":{""value"":""Ms.""},""state"":{""id"":5}}]}}")
         Assert.Equal("SUCCESS", contact.status)
         Assert.Equal(3, contact.data.totalCount)

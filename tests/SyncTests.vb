@@ -3,7 +3,7 @@ Imports Newtonsoft.Json.Linq
 Imports OutlookAddIn2
 Imports Outlook = Microsoft.Office.Interop.Outlook
 
-' The two-way syncs (J3-J11) through Form2's buttons: Button2 contacts, Button3 calendar, Button4
+' The two-way syncs through Form2's buttons: Button2 contacts, Button3 calendar, Button4
 ' tasks, the box CheckBox1 choosing the category push. The CRM stand-in keeps UTC; the expected
 ' times follow the clock offset the add-in read at start (My.Settings.addhours).
 Public Class SyncTests
@@ -38,7 +38,7 @@ Public Class SyncTests
     End Function
 
     <Fact>
-    Public Sub J3_ContactsPushCreatesNewOnesAndUpdatesOnlyThoseChangedSinceTheLastSync()
+    Public Sub ContactsPushCreatesNewOnesAndUpdatesOnlyThoseChangedSinceTheLastSync()
         Using crm As New Crm()
             SignIn(crm)
             Settings("LastSyncTime") = New Date(2024, 3, 1)
@@ -55,7 +55,7 @@ Public Class SyncTests
     End Sub
 
     <Fact>
-    Public Sub J4_TickedBoxPushesOnlyTheCategorizedContact()
+    Public Sub TickedBoxPushesOnlyTheCategorizedContact()
         Using crm As New Crm()
             SignIn(crm)
             Dim addIn As ThisAddIn = Load(StoreOf("{Contacts: [{Type: 'DistListItem', DLName: 'Team', Categories: 'Sync To Mavincrm'}," &
@@ -68,7 +68,7 @@ Public Class SyncTests
     End Sub
 
     <Fact>
-    Public Sub J5_ContactsPullUpdatesTheContactOfThatAddressAndCreatesTheMissingOnesOnce()
+    Public Sub ContactsPullUpdatesTheContactOfThatAddressAndCreatesTheMissingOnesOnce()
         ' Nora has no e-mail, address or title: the CRM gives those as null.
         Using crm As New Crm(Sub(data) data("contacts").Last.AddAfterSelf(JObject.Parse("{id: '60', firstName: 'Nora', lastName: 'Null', primaryEmail: null, primaryAddress: null, title: null, state: {id: '5'}, modifiedDateTime: '2025-01-01 08:00:00'}")))
             SignIn(crm)
@@ -93,7 +93,7 @@ Public Class SyncTests
     End Function
 
     <Fact>
-    Public Sub J6_OnePressLinksEachUpdatedAndNewMeetingToItsOwnAttendeesContacts()
+    Public Sub OnePressLinksEachUpdatedAndNewMeetingToItsOwnAttendeesContacts()
         Using crm As New Crm()
             SignIn(crm)
             Dim addIn As ThisAddIn = Load(StoreOf("{Calendar: [{Type: 'MeetingItem', Subject: 'Invitation'}," &
@@ -113,7 +113,7 @@ Public Class SyncTests
     End Sub
 
     <Fact>
-    Public Sub J7_TickedBoxPushesOnlyTheCategorizedAppointmentsShiftedAndEachLinkedToItsOwnContacts()
+    Public Sub TickedBoxPushesOnlyTheCategorizedAppointmentsShiftedAndEachLinkedToItsOwnContacts()
         Using crm As New Crm()
             SignIn(crm)
             Dim addIn As ThisAddIn = Load(StoreOf("{Calendar: [" &
@@ -133,7 +133,7 @@ Public Class SyncTests
     End Sub
 
     <Fact>
-    Public Sub J8_CrmMeetingsComeBackShiftedByTheClockOffsetWithTheirAttendees()
+    Public Sub CrmMeetingsComeBackShiftedByTheClockOffsetWithTheirAttendees()
         Using crm As New Crm()
             SignIn(crm)
             Dim addIn As ThisAddIn = Load(StoreOf("{}"))
@@ -148,7 +148,7 @@ Public Class SyncTests
     End Sub
 
     <Fact>
-    Public Sub J9_TasksPushMapsTheStatusAndSendsTheBodyAsDescription()
+    Public Sub TasksPushMapsTheStatusAndSendsTheBodyAsDescription()
         ' The CRM's "Prepare contract" has no due date.
         Using crm As New Crm(Sub(data) data("tasks")(1)("dueDateTime") = "")
             SignIn(crm)
@@ -169,7 +169,7 @@ Public Class SyncTests
     End Sub
 
     <Fact>
-    Public Sub J10_TickedBoxPushesOnlyTheCategorizedTasksAsWritten()
+    Public Sub TickedBoxPushesOnlyTheCategorizedTasksAsWritten()
         Using crm As New Crm(Sub(data) data("tasks")(1)("dueDateTime") = "")
             SignIn(crm)
             Dim addIn As ThisAddIn = Load(StoreOf("{Tasks: [" &
@@ -187,7 +187,7 @@ Public Class SyncTests
     End Sub
 
     <Fact>
-    Public Sub J11_CrmTasksComeBackWithTheirStatusAndAnUpdatedTaskKeepsItsTimeOfDay()
+    Public Sub CrmTasksComeBackWithTheirStatusAndAnUpdatedTaskKeepsItsTimeOfDay()
         Using crm As New Crm()
             SignIn(crm)
             Dim addIn As ThisAddIn = Load(StoreOf("{Tasks: [{Type: 'TaskItem', Subject: 'Send proposal', StartDate: '2024-05-06T00:00:00', DueDate: '2024-05-12T00:00:00', Status: 0}]}"))
@@ -205,7 +205,7 @@ Public Class SyncTests
 
     ' 101 more of each kind than the sample: start-up and the pulls read the one page of 100 they ask for.
     <Fact>
-    Public Sub J1_J5_J8_J11_MoreThanAPageOfRecordsLoadsAndPullsTheFirstPage()
+    Public Sub MoreThanAPageOfRecordsLoadsAndPullsTheFirstPage()
         Using crm As New Crm(Sub(data)
                                  For n As Integer = 1 To 101
                                      Dim stamp = {New JProperty("createdDateTime", "2025-01-01 08:00:00"), New JProperty("modifiedDateTime", "2025-01-01 08:00:00")}
