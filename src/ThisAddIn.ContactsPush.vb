@@ -23,14 +23,14 @@ Partial Public NotInheritable Class ThisAddIn
 
         'values of contacts to be created
         Dim strFirstName1, strLastName1, strEmailAddress1, strMobileNumber1, strBusinessTelePhoneNumber1, strMailingAddressStreet1, strMailingAddressCity1, strMailingAddressState1 As String
-        Dim strcompanyName1, strMailingAddressPostalCode1, strMailingAddressCountry1, strJobTitle1, strTitle1, strBody1, strUrl1, strMailingFaxNumber1, strUrl2, strState1 As String
+        Dim strcompanyName1, strMailingAddressPostalCode1, strMailingAddressCountry1, strJobTitle1, strTitle1, strBody1, strWebsite1, strMailingFaxNumber1, strPermissions1, strState1 As String
 
         'values of contacts to be updated
-        Dim strFirstName2, strLastName2, strEmailAddress2, strCustomerID1, strCustomerID2, strMobileNumber2, strBusinessTelePhoneNumber2, strMailingAddressStreet2, strMailingAddressCity2, strMailingAddressState2 As String
-        Dim strcompanyName2, strMailingAddressPostalCode2, strMailingAddressCountry2, strJobTitle2, strTitle2, strBody2, strUrl4, strUrl5, strMailingFaxNumber2 As String
+        Dim strFirstName2, strLastName2, strEmailAddress2, strCustomerID1, strState2, strMobileNumber2, strBusinessTelePhoneNumber2, strMailingAddressStreet2, strMailingAddressCity2, strMailingAddressState2 As String
+        Dim strcompanyName2, strMailingAddressPostalCode2, strMailingAddressCountry2, strJobTitle2, strTitle2, strBody2, strWebsite2, strPermissions2, strMailingFaxNumber2 As String
 
-        Dim strCreateResults, strUpdateResults As String
-        Dim len As Object
+        Dim strCreateUrl, strUpdateUrl As String
+        Dim contactId As Object
         Dim lastModified As Date
 
         ' This is read once before the loop, and this method only reads it, so every contact is
@@ -54,11 +54,11 @@ Partial Public NotInheritable Class ThisAddIn
         strTitle1 = ""
         strBody1 = ""
         strJobTitle1 = ""
-        strUrl1 = ""
+        strWebsite1 = ""
         strMailingAddressPostalCode1 = ""
         strMailingAddressCountry1 = ""
         strMailingFaxNumber1 = ""
-        strUrl2 = ""
+        strPermissions1 = ""
 
         ctr1 = 0 : ctr2 = 0
 
@@ -76,13 +76,13 @@ Partial Public NotInheritable Class ThisAddIn
         strBody2 = ""
         strJobTitle2 = ""
         strCustomerID1 = ""
-        strCustomerID2 = ""
+        strState2 = ""
         strState1 = ""
-        strUrl4 = ""
+        strWebsite2 = ""
         strMailingAddressPostalCode2 = ""
         strMailingAddressCountry2 = ""
         strMailingFaxNumber2 = ""
-        strUrl5 = ""
+        strPermissions2 = ""
 
         ' Each item in the folder is taken as a ContactItem; an item of another type, such as a
         ' distribution list, is skipped.
@@ -178,11 +178,11 @@ Partial Public NotInheritable Class ThisAddIn
                     strTitle1 = strTitle1 & "&data[" & ctr1 & "][title][value]=" & strTitle
                     strBody1 = strBody1 & "&data[" & ctr1 & "][description]=" & strBody
                     strJobTitle1 = strJobTitle1 & "&data[" & ctr1 & "][jobTitle]=" & strJobTitle
-                    strUrl1 = strUrl1 & "&data[" & ctr1 & "][website]=" & strWebpage
+                    strWebsite1 = strWebsite1 & "&data[" & ctr1 & "][website]=" & strWebpage
                     strMailingAddressPostalCode1 = strMailingAddressPostalCode1 & "&data[" & ctr1 & "][primaryAddress][postalCode]=" & strMailingAddressPostalCode
                     strMailingAddressCountry1 = strMailingAddressCountry1 & "&data[" & ctr1 & "][primaryAddress][country]=" & strMailingAddressCountry
                     strMailingFaxNumber1 = strMailingFaxNumber1 & "&data[" & ctr1 & "][officeFax]=" & strMailingFaxNumber
-                    strUrl2 = strUrl2 & "&data[" & ctr1 & "][explicitReadWriteModelPermissions][type]="
+                    strPermissions1 = strPermissions1 & "&data[" & ctr1 & "][explicitReadWriteModelPermissions][type]="
                     ' ctr1 goes up only after every field of this contact has been appended, so
                     ' all its fields share one data[n] index. When the loop ends, ctr1 is the
                     ' number of contacts in the create batch.
@@ -191,13 +191,13 @@ Partial Public NotInheritable Class ThisAddIn
                     'only update when the Outlook contact changed since the last sync
                     ' the below lines will update records if they already exist in Mavincrm
                     If Date.Compare(LastSyncTime, lastModified) <= 0 Then
-                        strCustomerID2 = strCustomerID2 & "&data[" & ctr2 & "][state][id]=5"
+                        strState2 = strState2 & "&data[" & ctr2 & "][state][id]=5"
                         ' With several matches this takes the id of the first item, which is the
                         ' first one after the firstName.desc sort.
-                        len = result("data")("items")(0)("id")
+                        contactId = result("data")("items")(0)("id")
                         ' Each id gets the same index as that contact's fields, so the server
                         ' pairs the id with the right record.
-                        strCustomerID1 = strCustomerID1 & "&data[" & ctr2 & "][id]=" & len
+                        strCustomerID1 = strCustomerID1 & "&data[" & ctr2 & "][id]=" & contactId
                         strFirstName2 = strFirstName2 & "&data[" & ctr2 & "][firstName]=" & strFirstName
                         strLastName2 = strLastName2 & "&data[" & ctr2 & "][lastName]=" & strLastName
                         strEmailAddress2 = strEmailAddress2 & "&data[" & ctr2 & "][primaryEmail][emailAddress]=" & strEmailAddress
@@ -210,45 +210,45 @@ Partial Public NotInheritable Class ThisAddIn
                         strTitle2 = strTitle2 & "&data[" & ctr2 & "][title][value]=" & strTitle
                         strBody2 = strBody2 & "&data[" & ctr2 & "][description]=" & strBody
                         strJobTitle2 = strJobTitle2 & "&data[" & ctr2 & "][jobTitle]=" & strJobTitle
-                        strUrl4 = strUrl4 & "&data[" & ctr2 & "][website]=" & strWebpage
+                        strWebsite2 = strWebsite2 & "&data[" & ctr2 & "][website]=" & strWebpage
                         strMailingAddressCountry2 = strMailingAddressCountry2 & "&data[" & ctr2 & "][primaryAddress][country]=" & strMailingAddressCountry
                         strMailingAddressPostalCode2 = strMailingAddressPostalCode2 & "&data[" & ctr2 & "][primaryAddress][postalCode]=" & strMailingAddressPostalCode
                         strMailingFaxNumber2 = strMailingFaxNumber2 & "&data[" & ctr2 & "][officeFax]=" & strMailingFaxNumber
-                        strUrl5 = strUrl5 & "&data[" & ctr2 & "][explicitReadWriteModelPermissions][type]="
+                        strPermissions2 = strPermissions2 & "&data[" & ctr2 & "][explicitReadWriteModelPermissions][type]="
                         ctr2 = ctr2 + 1
                     End If
             End Select
         Next entry
 
         Dim strCreateData As String = ""
-        strCreateResults = My.Settings.ServerUrl + "/app/index.php/contacts/contact/api/create/"
+        strCreateUrl = My.Settings.ServerUrl + "/app/index.php/contacts/contact/api/create/"
 
         ' Every pair carries its own data[n] index, so the fields of one contact stay tied
         ' together by that index and not by their position. With two new contacts A and B the
         ' string reads "&data[0][firstName]=A&data[1][firstName]=B&data[0][lastName]=...".
         strCreateData = strFirstName1 & strLastName1 & strEmailAddress1 & strMobileNumber1 & strBusinessTelePhoneNumber1 & strMailingAddressStreet1 & strMailingAddressCity1 _
-        & strMailingAddressState1 & strcompanyName1 & strTitle1 & strBody1 & strJobTitle1 & strState1 & strUrl1 & strMailingAddressPostalCode1 & strMailingAddressCountry1 _
-        & strMailingFaxNumber1 & strUrl2
+        & strMailingAddressState1 & strcompanyName1 & strTitle1 & strBody1 & strJobTitle1 & strState1 & strWebsite1 & strMailingAddressPostalCode1 & strMailingAddressCountry1 _
+        & strMailingFaxNumber1 & strPermissions1
 
         Dim strUpdateData As String = ""
-        strUpdateResults = My.Settings.ServerUrl + "/app/index.php/contacts/contact/api/update/"
+        strUpdateUrl = My.Settings.ServerUrl + "/app/index.php/contacts/contact/api/update/"
 
         ' The update data starts with the data[n][id] pairs that tell the server which existing
         ' record each index refers to.
         strUpdateData = strCustomerID1 & strFirstName2 & strLastName2 & strEmailAddress2 & strMobileNumber2 & strBusinessTelePhoneNumber2 & strMailingAddressStreet2 & strMailingAddressCity2 _
-        & strMailingAddressState2 & strcompanyName2 & strTitle2 & strBody2 & strJobTitle2 & strCustomerID2 & strUrl4 & strMailingAddressPostalCode2 & strMailingAddressCountry2 _
-        & strMailingFaxNumber2 & strUrl5
+        & strMailingAddressState2 & strcompanyName2 & strTitle2 & strBody2 & strJobTitle2 & strState2 & strWebsite2 & strMailingAddressPostalCode2 & strMailingAddressCountry2 _
+        & strMailingFaxNumber2 & strPermissions2
 
         'The below routines access the Mavincrm API to create and update records
         If Not ctr1 = 0 Then
-            create_outlook_contact_in_mavincrm(session_id, token, strCreateData, strCreateResults, ctr1)
+            create_outlook_contact_in_mavincrm(session_id, token, strCreateData, strCreateUrl, ctr1)
 
         End If
 
         ' Same rule as for creation. ctr2 counts only contacts that matched and changed since the
         ' last sync.
         If Not ctr2 = 0 Then
-            update_outlook_contact_in_mavincrm(session_id, token, strUpdateData, strUpdateResults, ctr2)
+            update_outlook_contact_in_mavincrm(session_id, token, strUpdateData, strUpdateUrl, ctr2)
         End If
 
         frm2.Label8.Text = "" 'form2 label 8 text = empty string
