@@ -17,16 +17,16 @@ Partial Public Class ThisAddIn
         Dim objitems As Outlook.Items = objFolder.Items
         ' Only appointments carrying the sync category are read from the default calendar.
         Dim data = "[Categories] = 'Sync To Mavincrm'"
-        Dim iftoday As Object = objitems.Restrict(data)
+        Dim category_items As Object = objitems.Restrict(data)
 
 
         Dim LastappointmentSync = My.Settings.LastappointmentSync
 
 
-        Dim create_meeting_parameters As String = ""
-        Dim update_meeting_parameters As String = ""
-        Dim create_param_startime As String = ""
-        Dim update_param_startime As String = ""
+        Dim create_param_starttime As String = ""
+        Dim update_param_starttime As String = ""
+        Dim create_param_category As String = ""
+        Dim update_param_category As String = ""
 
         Dim create_param_location As String = ""
         Dim create_param_endtime As String = ""
@@ -39,9 +39,8 @@ Partial Public Class ThisAddIn
         Dim create_explicitReadWriteModelPermissions As String = ""
         Dim update_explicitReadWriteModelPermissions As String = ""
 
-        Dim AllDayEvent As String
 
-        Dim update_param_scheduleForID As String = ""
+        Dim update_param_id As String = ""
         Dim update_param_desc As String = ""
 
         Dim create_recipient_contactid As String = ""
@@ -52,7 +51,7 @@ Partial Public Class ThisAddIn
 
         Dim i As Integer = 0
         Dim j As Integer = 0
-        For Each oitem In iftoday
+        For Each oitem In category_items
             Dim starttime As Date = oitem.Start
             Dim endtime As Date = oitem.End
             Dim location As String = oitem.Location
@@ -163,8 +162,8 @@ Partial Public Class ThisAddIn
                 ' Each key embeds its item index, so one appointment's fields stay tied together
                 ' however the groups are joined later. With i = 0 and name "Team sync", the name
                 ' group gains "&data[0][name]=Team%20sync".
-                create_param_startime = create_param_startime & "&data[" & i & "][category][call]= Call"
-                create_meeting_parameters += "&data[" & i & "][startDateTime]=" & appointed_sdate
+                create_param_category = create_param_category & "&data[" & i & "][category][call]= Call"
+                create_param_starttime += "&data[" & i & "][startDateTime]=" & appointed_sdate
                 create_param_endtime += "&data[" & i & "][endDateTime]=" & appointed_edate
                 create_param_location = create_param_location & "&data[" & i & "][location]=" & EncodeValue(location)
                 create_param_name = create_param_name & "&data[" & i & "][name]=" & EncodeValue(name)
@@ -177,10 +176,10 @@ Partial Public Class ThisAddIn
                 ' When several meetings share the name, the id comes from the first result of the
                 ' name.desc sort.
                 meeting_id = responseObj_meetings_search("data")("items")(0)("id")
-                update_param_scheduleForID = update_param_scheduleForID & "&data[" & j & "][id]=" & meeting_id
+                update_param_id = update_param_id & "&data[" & j & "][id]=" & meeting_id
 
-                update_param_startime = update_param_startime & "&data[" & j & "][category][call]= Call"
-                update_meeting_parameters += "&data[" & j & "][startDateTime]=" & appointed_sdate
+                update_param_category = update_param_category & "&data[" & j & "][category][call]= Call"
+                update_param_starttime += "&data[" & j & "][startDateTime]=" & appointed_sdate
                 update_param_endtime += "&data[" & j & "][endDateTime]=" & appointed_edate
                 update_param_location = update_param_location & "&data[" & j & "][location]=" & EncodeValue(location)
                 update_param_name = update_param_name & "&data[" & j & "][name]=" & EncodeValue(name)
@@ -200,12 +199,12 @@ Partial Public Class ThisAddIn
 
         ' The field groups are joined here into one form body, so all new meetings go to the
         ' server in a single request.
-        create_final_parameters = create_meeting_parameters & create_param_location & create_param_name & create_param_endtime & create_param_startime & create_param_desc & create_recipient_contactid & create_explicitReadWriteModelPermissions
-        Dim updatefiltered As String = ""
+        create_final_parameters = create_param_starttime & create_param_location & create_param_name & create_param_endtime & create_param_category & create_param_desc & create_recipient_contactid & create_explicitReadWriteModelPermissions
+        Dim update_final_parameters As String = ""
 
         Dim update_appointments_url As String = My.Settings.ServerUrl + "/app/index.php/meetings/meeting/api/update/"
 
-        updatefiltered = update_meeting_parameters + update_param_endtime + update_param_location + update_param_name + update_param_startime + update_param_scheduleForID + update_param_desc + update_recipient_contactid + update_explicitReadWriteModelPermissions
+        update_final_parameters = update_param_starttime + update_param_endtime + update_param_location + update_param_name + update_param_category + update_param_id + update_param_desc + update_recipient_contactid + update_explicitReadWriteModelPermissions
 
 
         ' i and j count queued creates and updates. A batch call is made only when at least one
@@ -214,7 +213,7 @@ Partial Public Class ThisAddIn
             create_outlook_appointments_in_mavincrm(session_id, token, create_final_parameters, create_appointments_url, i)
         End If
         If Not (j = 0) Then
-            update_outlook_appointments_in_mavincrm(session_id, token, updatefiltered, update_appointments_url, j)
+            update_outlook_appointments_in_mavincrm(session_id, token, update_final_parameters, update_appointments_url, j)
         End If
 
 
