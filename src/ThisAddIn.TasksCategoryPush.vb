@@ -18,14 +18,14 @@ Partial Public NotInheritable Class ThisAddIn
         Dim OLNamespace As Outlook._NameSpace
         Dim tasksFolder As Outlook.MAPIFolder
         Dim allTasksFolderItems As Outlook._Items
-        Dim sortedTasks As Object
+        Dim categoryTasks As Object
 
         OLApp = New Outlook.Application
         OLNamespace = OLApp.Session
         tasksFolder = OLNamespace.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderTasks)
         allTasksFolderItems = tasksFolder.Items
         Dim restrictionString As String = "[Categories] = 'Sync To Mavincrm'"
-        sortedTasks = allTasksFolderItems.Restrict(restrictionString)
+        categoryTasks = allTasksFolderItems.Restrict(restrictionString)
 
         frm2.Label8.Text = "Outlook Tasks Sync to Mavincrm"
 
@@ -59,7 +59,7 @@ Partial Public NotInheritable Class ThisAddIn
         Dim task_i As Integer = 0
 
 
-        For Each task_item As Outlook.TaskItem In sortedTasks
+        For Each task_item As Outlook.TaskItem In categoryTasks
             Dim taskstart As Date = task_item.StartDate
             Dim taskdue As Date = task_item.DueDate
             Dim tasksubject As String = task_item.Subject
@@ -68,7 +68,7 @@ Partial Public NotInheritable Class ThisAddIn
             Dim remindertime As String = task_item.ReminderTime
             Dim part As String = ""
             Dim priority_for_status As String = task_item.SchedulePlusPriority
-            Dim taskstatus_status_cal = task_item.LastModificationTime
+            Dim taskmodified = task_item.LastModificationTime
             Dim taskstatus As String = task_item.Status
             ' Maps the Outlook task status (0 not started to 4 deferred) to the CRM status code.
             ' There is no Case Else, so any other value reuses the previous task's code.
@@ -90,7 +90,7 @@ Partial Public NotInheritable Class ThisAddIn
 
             part = ""
 
-            Dim reminderday As String = taskstart.ToString("yyyy-MM-dd")
+            Dim startday As String = taskstart.ToString("yyyy-MM-dd")
             Dim duedate As String = taskdue.ToString("yyyy-MM-dd")
             Dim strdueTime As String = Format(remindertime, "yyyy-MM-dd hh:mm:ss")
             ' Results are sorted by name descending, and the update path always takes item 0. The
@@ -131,7 +131,7 @@ Partial Public NotInheritable Class ThisAddIn
                 ' "&data[0][name]=A&data[1][name]=B".
                 createcategory += "&data[" & create_count_i & "][category][call]= Call"
                 ' Outlook's "None" date (the year 4501) is sent as no date.
-                createstartdate += "&data[" & create_count_i & "][startDateTime]=" & If(taskstart.Year = 4501, "", reminderday + " 12:00:00")
+                createstartdate += "&data[" & create_count_i & "][startDateTime]=" & If(taskstart.Year = 4501, "", startday + " 12:00:00")
                 createduedate += "&data[" & create_count_i & "][dueDateTime]=" & If(taskdue.Year = 4501, "", duedate + " 12:00:00")
                 createsubject += "&data[" & create_count_i & "][name]=" + EncodeFormValue(tasksubject) + ""
                 createbody += "&data[" & create_count_i & "][description]=" + EncodeFormValue(taskbody) + ""
@@ -141,7 +141,7 @@ Partial Public NotInheritable Class ThisAddIn
             Else
                 ' Matched tasks are queued for update only if Outlook modified them at or after
                 ' the last sync time. Older ones are skipped.
-                If (last_sync_Date <= taskstatus_status_cal) Then
+                If (last_sync_Date <= taskmodified) Then
                     update_due_date_Time = jsonResponse("data")("items")(0)("dueDateTime")
                     Dim utcString As String = update_due_date_Time
 
@@ -155,7 +155,7 @@ Partial Public NotInheritable Class ThisAddIn
 
                     update_id += "&data[" & update_count_i & "][id]=" + task_id + ""
                     update_category += "&data[" & update_count_i & "][category][call]= Call"
-                    update_startdate += "&data[" & update_count_i & "][startDateTime]=" & If(taskstart.Year = 4501, "", reminderday + " 12:00:00")
+                    update_startdate += "&data[" & update_count_i & "][startDateTime]=" & If(taskstart.Year = 4501, "", startday + " 12:00:00")
                     update_duedate += "&data[" & update_count_i & "][dueDateTime]=" & If(taskdue.Year = 4501, "", duedate + " " & timestr + "")
                     update_subject_call += "&data[" & update_count_i & "][name]=" + EncodeFormValue(tasksubject) + ""
                     update_body_call += "&data[" & update_count_i & "][description]=" + EncodeFormValue(taskbody) + ""
