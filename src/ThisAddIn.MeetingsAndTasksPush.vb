@@ -22,7 +22,7 @@ Partial Public NotInheritable Class ThisAddIn
 
         Dim OutlookItems As Microsoft.Office.Interop.Outlook.Items = oCal.Items
 
-        Dim newTime As Date = My.Settings.LastappointmentSync
+        Dim lastSyncTime As Date = My.Settings.LastappointmentSync
 
         Dim item_StartTime As String
         Dim item_EndTime As String
@@ -214,7 +214,7 @@ Partial Public NotInheritable Class ThisAddIn
                 Else
                     ' Only meetings modified at or after the stored last-sync time are re-sent.
                     ' This method reads that setting but does not write it.
-                    If item_modificationTimeappointment >= newTime Then
+                    If item_modificationTimeappointment >= lastSyncTime Then
 
                         ' When several CRM meetings share the name, the first in name-descending
                         ' order is the one updated.
@@ -283,7 +283,7 @@ Partial Public NotInheritable Class ThisAddIn
         Dim OutlookTasksItems As Microsoft.Office.Interop.Outlook.Items
         OutlookTasksItems = oTask.Items
         Dim counter As Integer = 0
-        Dim newTime As Date = My.Settings.Lasttaskssync
+        Dim lastSyncTime As Date = My.Settings.Lasttaskssync
         Dim status_Value As String = ""
         Dim postData_create_task = ""
         Dim post_create_startDTM = ""
@@ -311,7 +311,7 @@ Partial Public NotInheritable Class ThisAddIn
         ' and nothing below is posted.
         For Each item As Microsoft.Office.Interop.Outlook.TaskItem In OutlookTasksItems
 
-            Dim item_datebgeinn As Date = item.StartDate
+            Dim item_startdate As Date = item.StartDate
             Dim item_duedate As Date = item.DueDate
             Dim item_subject As String = item.Subject
             Dim item_body As String = item.Body
@@ -340,7 +340,7 @@ Partial Public NotInheritable Class ThisAddIn
             counter = counter + 1
             Dim post_data As String = ""
             ' Only the date part is kept; creates add a fixed 12:00:00 time.
-            Dim post_startDateTime = item_datebgeinn.ToString("yyyy-MM-dd")
+            Dim post_startDateTime = item_startdate.ToString("yyyy-MM-dd")
             Dim post_dueDateTime = item_duedate.ToString("yyyy-MM-dd")
             Dim post_remindertime = Format(item_remindertime, "yyyy-MM-dd hh:mm:ss")
 
@@ -382,7 +382,7 @@ Partial Public NotInheritable Class ThisAddIn
 
                 post_modeltype = post_modeltype & "&data[" & counter_insert & "][category][call]= Call"
                 ' Outlook's "None" date (the year 4501) is sent as no date.
-                post_create_startDTM = post_create_startDTM & "&data[" & counter_insert & "][startDateTime]=" & If(item_datebgeinn.Year = 4501, "", post_startDateTime & " 12:00:00")
+                post_create_startDTM = post_create_startDTM & "&data[" & counter_insert & "][startDateTime]=" & If(item_startdate.Year = 4501, "", post_startDateTime & " 12:00:00")
                 post_create_duedate = post_create_duedate & "&data[" & counter_insert & "][dueDateTime]=" & If(item_duedate.Year = 4501, "", post_dueDateTime & " 12:00:00")
                 post_create_naame = post_create_naame & "&data[" & counter_insert & "][name]=" & EncodeFormValue(item_subject)
                 post_create_description = post_create_description & "&data[" & counter_insert & "][description]=" & EncodeFormValue(item_body)
@@ -391,24 +391,24 @@ Partial Public NotInheritable Class ThisAddIn
 
                 counter_insert = counter_insert + 1
             Else
-                If item_taskmodificationtime >= newTime Then
-                    ' Despite the name, this is the CRM task's existing due date-time. Its time
+                If item_taskmodificationtime >= lastSyncTime Then
+                    ' This is the CRM task's existing due date-time. Its time
                     ' part is reused, so an update moves the due date but keeps the time already
                     ' stored in the CRM. For a value ending in " 17:30:00", the Outlook due date
                     ' is sent with 17:30:00.
-                    Dim itemId As String = allobjects("data")("items")(0)("dueDateTime")
+                    Dim crm_duedatetime As String = allobjects("data")("items")(0)("dueDateTime")
                     ' A CRM task with no due date, or none with a time, gets 12:00:00 as a new
                     ' task does.
-                    Dim itemId12() As String = If(itemId, "").Split(" ")
-                    Dim itemId121 As String = If(itemId12.Length > 1, itemId12(1), "12:00:00")
+                    Dim crm_duedatetime_parts() As String = If(crm_duedatetime, "").Split(" ")
+                    Dim crm_duetime As String = If(crm_duedatetime_parts.Length > 1, crm_duedatetime_parts(1), "12:00:00")
 
 
                     ' Only the first task found by name is updated.
-                    Dim test_itemid As String = allobjects("data")("items")(0)("id")
-                    post_update_itemid = post_update_itemid & "&data[" & counter_update & "][id]=" & test_itemid
+                    Dim crm_taskid As String = allobjects("data")("items")(0)("id")
+                    post_update_itemid = post_update_itemid & "&data[" & counter_update & "][id]=" & crm_taskid
                     post_modeltype_update = post_modeltype_update & "&data[" & counter_update & "][category][call]= Call"
-                    post_update_startDTM = post_update_startDTM & "&data[" & counter_update & "][startDateTime]=" & If(item_datebgeinn.Year = 4501, "", post_startDateTime & " 12:00:00")
-                    post_update_duedate = post_update_duedate & "&data[" & counter_update & "][dueDateTime]=" & If(item_duedate.Year = 4501, "", post_dueDateTime & " " & itemId121 & "")
+                    post_update_startDTM = post_update_startDTM & "&data[" & counter_update & "][startDateTime]=" & If(item_startdate.Year = 4501, "", post_startDateTime & " 12:00:00")
+                    post_update_duedate = post_update_duedate & "&data[" & counter_update & "][dueDateTime]=" & If(item_duedate.Year = 4501, "", post_dueDateTime & " " & crm_duetime & "")
                     post_update_naame = post_update_naame & "&data[" & counter_update & "][name]=" & EncodeFormValue(item_subject)
                     post_update_description = post_update_description & "&data[" & counter_update & "][description]=" & EncodeFormValue(item_body)
                     post_update_state = post_update_state & "&data[" & counter_update & "][status]=" & status_Value
