@@ -102,7 +102,7 @@ Partial Public Class ThisAddIn
 
         ' The sync time is read once, so every contact in this run is compared against the same
         ' point in time.
-        Dim lastModifiedTime As Date = My.Settings.LastSyncTime
+        Dim lastSyncTime As Date = My.Settings.LastSyncTime
 
         For Each item In oCustomerItems
             ' A distribution list in the category is no contact, and is skipped.
@@ -189,13 +189,13 @@ Partial Public Class ThisAddIn
                 create_count = create_count + 1
             Else
                 'Update
-                If lastModifiedTime <= outlook_LastModifedTime Then
+                If lastSyncTime <= outlook_LastModifedTime Then
                     update_state_id = update_state_id & "&data[" & update_count & "][state][id]=5"
                     ' A match exists, so the first item in the list is updated. The search is
                     ' sorted by first name descending, so if several CRM contacts share this
                     ' email, only that first one is changed.
-                    Dim display_data As Object = result_find("data")("items")(0)("id")
-                    update_id = update_id & "&data[" & update_count & "][id]=" & display_data
+                    Dim contact_id As Object = result_find("data")("items")(0)("id")
+                    update_id = update_id & "&data[" & update_count & "][id]=" & contact_id
                     update_firstname = update_firstname & "&data[" & update_count & "][firstName]=" & FormValue(outlook_firstname)
                     update_lastname = update_lastname & "&data[" & update_count & "][lastName]=" & FormValue(outlook_lastname)
                     update_email = update_email & "&data[" & update_count & "][primaryEmail][emailAddress]=" & FormValue(outlook_email)
