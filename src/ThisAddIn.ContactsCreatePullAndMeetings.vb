@@ -168,8 +168,6 @@ Partial Public NotInheritable Class ThisAddIn
         ' filter. Find returns only the first item whose subject matches exactly.
         appt = CType(items.Find(String.Format("[Subject]='{0}'", Replace(name, "'", "''"))), Outlook.AppointmentItem)
         If appt IsNot Nothing Then
-            Dim primaryEmail As String
-            primaryEmail = appt.RequiredAttendees
             With appt
                 .Subject = name
                 .Body = description

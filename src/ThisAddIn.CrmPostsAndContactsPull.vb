@@ -1,4 +1,3 @@
-Imports Microsoft.Office.Tools.Common
 Imports Outlook = Microsoft.Office.Interop.Outlook
 
 Imports System.Net

@@ -24,7 +24,6 @@ Partial Public NotInheritable Class ThisAddIn
         ' This is a form-encoded body, not JSON. Clause 1 is the only filter and the structure "1"
         ' refers to it. Only page 1, with at most 100 meetings, is requested.
         Dim inputjson As String = "data[search][modelClassName]=Meeting&data[search][searchAttributeData][clauses][1][attributeName]=modifiedDateTime&data[search][searchAttributeData][clauses][1][operatorType]=greaterThan&data[search][searchAttributeData][clauses][1][value]=" & start_date_format & "&data[search][searchAttributeData][structure]=1&data[pagination][page]=1&data[pagination][pageSize]=100"
-        Dim inputjson_contact As String = "pagination[page]=1&pagination[pageSize]=100"
         Dim header = New WebHeaderCollection()
         header.Clear()
 
@@ -59,7 +58,6 @@ Partial Public NotInheritable Class ThisAddIn
         Dim meeting_location As String
         Dim startDateTime As Object
         Dim startDate As DateTime
-        Dim modifiedDateTime As String
         Dim endDateTime As Object
         Dim endDate As DateTime
         Dim enddateTimeStr As String
@@ -93,7 +91,6 @@ Partial Public NotInheritable Class ThisAddIn
                 ' search time, which turns server time into local time.
                 endDate = endDate.AddHours(addhours)
                 enddateTimeStr = endDate.ToString("yyyy-MM-dd HH:mm:ss")
-                modifiedDateTime = ""
                 attendeesUserName = ""
                 If Not jsonObjectMeet!data!items(i)!attendees Is Nothing Then
                     If jsonObjectMeet!data!items(i)!attendees.count > 0 Then

@@ -28,7 +28,6 @@ Partial Public NotInheritable Class ThisAddIn
         ' Form-encoded search for Task records with one clause on modifiedDateTime. A single reply
         ' carries page 1 with at most 100 items.
         Dim datas As String = "data[search][modelClassName]=Task&data[search][searchAttributeData][clauses][1][attributeName]=modifiedDateTime&data[search][searchAttributeData][clauses][1][operatorType]=greaterThan&data[search][searchAttributeData][clauses][1][value]=" & "2014-08-25" & "&data[search][searchAttributeData][structure]=1&data[pagination][page]=1&data[pagination][pageSize]=100"
-        Dim data1 As String = "pagination[page]=1&pagination[pageSize]=100"
         'Adding the request header fields
         Dim headerCollection As WebHeaderCollection = New WebHeaderCollection()
         headerCollection.Clear()
@@ -262,7 +261,7 @@ OlCategoryColor.olCategoryColorDarkPurple, OlCategoryShortcutKey.olCategoryShort
                     ' gives 121. oPosition is a String, and "+ 1" converts it to a number.
                     Dim oPosition As String = MyMail.Body.Length
                     Dim oAttachs As Outlook.Attachments = MyMail.Attachments
-                    Dim addatoia As Outlook.Attachment = oAttachs.Add(oFile, , oPosition + 1, oDispName)
+                    oAttachs.Add(oFile, , oPosition + 1, oDispName)
                 End If
 
             Next

@@ -36,7 +36,6 @@ Partial Public Class ThisAddIn
         Dim [nameSpace] As Outlook.NameSpace
         Dim root As Outlook.MAPIFolder
         Dim items As Outlook.Items
-        Dim restrictItems As Outlook.Items
         Dim oItem As Outlook.TaskItem 'ContactItem
 
         [nameSpace] = Me.Application.GetNamespace("MAPI")
@@ -71,7 +70,6 @@ Partial Public Class ThisAddIn
         Dim [nameSpace] As Outlook.NameSpace
         Dim root As Outlook.MAPIFolder
         Dim items As Outlook.Items
-        Dim restrictItems As Outlook.Items
         Dim oItem As Outlook.TaskItem 'ContactItem
 
         [nameSpace] = Me.Application.GetNamespace("MAPI")
@@ -108,7 +106,6 @@ Partial Public Class ThisAddIn
 
         'api CRM
         Dim postData As String = "data[search][modelClassName]=Task&data[search][searchAttributeData][clauses][1][attributeName]=modifiedDateTime&data[search][searchAttributeData][clauses][1][operatorType]=greaterThan&data[search][searchAttributeData][clauses][1][value]=" & FormattedDate & "&data[search][searchAttributeData][structure]=1&data[pagination][page]=1&data[pagination][pageSize]=100"
-        Dim paginations As String = "pagination[page]=1&pagination[pageSize]=100"
 
         Dim headers As New Net.WebHeaderCollection
         headers.Clear()
@@ -202,7 +199,6 @@ Partial Public Class ThisAddIn
 
         'api CRM
         Dim postData As String = "data[search][modelClassName]=Meeting&data[search][searchAttributeData][clauses][1][attributeName]=category&data[search][searchAttributeData][clauses][1][relatedAttributeName]=value&data[search][searchAttributeData][clauses][1][operatorType]=equals&data[search][searchAttributeData][clauses][1][value]=Meeting&data[search][searchAttributeData][structure]=1&data[pagination][page]=1&data[pagination][pageSize]=100"
-        Dim paginations As String = "pagination[page]=1&pagination[pageSize]=100"
 
         Dim headers As New Net.WebHeaderCollection
         headers.Clear()
@@ -248,7 +244,6 @@ Partial Public Class ThisAddIn
         Dim finalcout As Integer = dataCount - 1
         Dim i As Integer
         Dim current As Object
-        Dim emai As String
         Dim firstname As String
         For i = 0 To finalcout
 
@@ -274,7 +269,6 @@ Partial Public Class ThisAddIn
             End_date = End_dateObj.ToString("yyyy-MM-dd HH:mm:ss")
 
 
-            emai = ""
             firstname = ""
             ' Attendees may be missing, empty, or hold no Contact entries. The text stays empty in
             ' each of these cases.
