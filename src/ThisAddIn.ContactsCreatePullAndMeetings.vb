@@ -96,12 +96,12 @@ Partial Public NotInheritable Class ThisAddIn
 
 
                 Dim email_ As String
-                Dim createdDate_ As String
-                Dim modifiedDate_ As String
+                Dim first_name As String
+                Dim last_name As String
 
                 email_ = json_("data")("items")(CI).SelectToken("primaryEmail.emailAddress") & ""
-                createdDate_ = json_("data")("items")(CI)("firstName").ToString
-                modifiedDate_ = json_("data")("items")(CI)("lastName").ToString
+                first_name = json_("data")("items")(CI)("firstName").ToString
+                last_name = json_("data")("items")(CI)("lastName").ToString
                 Dim cell_phone = json_("data")("items")(CI)("mobilePhone").ToString
                 Dim office_phone = json_("data")("items")(CI)("officePhone").ToString
                 Dim address_cont1 = json_("data")("items")(CI).SelectToken("primaryAddress.street1") & ""
@@ -114,15 +114,13 @@ Partial Public NotInheritable Class ThisAddIn
                 Dim country = json_("data")("items")(CI).SelectToken("primaryAddress.country") & ""
 
 
-                Dim Source = json_("data")("items")(CI).SelectToken("title.value") & ""
+                Dim title = json_("data")("items")(CI).SelectToken("title.value") & ""
 
-                Dim owner_idi = json_("data")("items")(CI)("description").ToString
+                Dim description = json_("data")("items")(CI)("description").ToString
 
-                Dim jjob_ttitle = json_("data")("items")(CI)("jobTitle").ToString
+                Dim job_title = json_("data")("items")(CI)("jobTitle").ToString
 
-                ' createdDate_ holds the first name and modifiedDate_ the last name, in that
-                ' argument order.
-                Call FindContactEmailByName_create(createdDate_, modifiedDate_, email_, cell_phone, office_phone, address_cont1, city, state, accountName, website, fax, postal_code, country, Source, owner_idi, jjob_ttitle)
+                Call FindContactEmailByName_create(first_name, last_name, email_, cell_phone, office_phone, address_cont1, city, state, accountName, website, fax, postal_code, country, title, description, job_title)
 
 
             Next
