@@ -23,7 +23,7 @@ Partial Public NotInheritable Class ThisAddIn
         Dim start_date_format As String = Strings.Format(start_date, "yyyy-MM-dd HH:mm:ss")
         ' This is a form-encoded body, not JSON. Clause 1 is the only filter and the structure "1"
         ' refers to it. Only page 1, with at most 100 meetings, is requested.
-        Dim inputjson As String = "data[search][modelClassName]=Meeting&data[search][searchAttributeData][clauses][1][attributeName]=modifiedDateTime&data[search][searchAttributeData][clauses][1][operatorType]=greaterThan&data[search][searchAttributeData][clauses][1][value]=" & start_date_format & "&data[search][searchAttributeData][structure]=1&data[pagination][page]=1&data[pagination][pageSize]=100"
+        Dim postData As String = "data[search][modelClassName]=Meeting&data[search][searchAttributeData][clauses][1][attributeName]=modifiedDateTime&data[search][searchAttributeData][clauses][1][operatorType]=greaterThan&data[search][searchAttributeData][clauses][1][value]=" & start_date_format & "&data[search][searchAttributeData][structure]=1&data[pagination][page]=1&data[pagination][pageSize]=100"
         Dim header = New WebHeaderCollection()
         header.Clear()
 
@@ -38,7 +38,7 @@ Partial Public NotInheritable Class ThisAddIn
         httpRequest.Method = "POST"
         httpRequest.Accept = "application/json"
 
-        Dim bytes As Byte() = Encoding.UTF8.GetBytes(inputjson)
+        Dim bytes As Byte() = Encoding.UTF8.GetBytes(postData)
         httpRequest.ContentType = "application/x-www-form-urlencoded"
         ' ContentLength must equal the UTF-8 byte count and be set before the request stream is
         ' opened.

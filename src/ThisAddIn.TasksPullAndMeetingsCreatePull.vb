@@ -143,7 +143,7 @@ Partial Public Class ThisAddIn
         Dim dataCount = (objResponse("data")("totalCount"))
         Dim Description As String
         Dim created As String
-        Dim ModifiedDateTime As String
+        Dim DueDateTime As String
         Dim statu_id As String = ""
 
         ' totalCount counts every match, but only the first page of 100 is returned. When it is 0,
@@ -158,7 +158,7 @@ Partial Public Class ThisAddIn
             Dim Name As String = (objResponse("data")("items")(i)("name").ToString)
             Description = (objResponse("data")("items")(i)("description").ToString)
             created = (objResponse("data")("items")(i)("createdDateTime").ToString)
-            ModifiedDateTime = (objResponse("data")("items")(i)("dueDateTime").ToString)
+            DueDateTime = (objResponse("data")("items")(i)("dueDateTime").ToString)
 
             Dim status = (objResponse("data")("items")(i)("status"))
             ' CRM status 1–5 maps onto Outlook's OlTaskStatus values: 1→0 not started, 2→1 in
@@ -177,7 +177,7 @@ Partial Public Class ThisAddIn
             End If
             ' Only existing tasks are updated here. The Outlook start date comes from the CRM
             ' creation time and the due date from dueDateTime.
-            FindTaskEmailByName(Name, Description, created, ModifiedDateTime, statu_id)
+            FindTaskEmailByName(Name, Description, created, DueDateTime, statu_id)
         Next
         sr.Close()
         stream.Close()
@@ -236,7 +236,7 @@ Partial Public Class ThisAddIn
         Dim Name As String
         Dim End_date As String
         Dim start_date As Object
-        Dim status As Object
+        Dim end_date_value As Object
         ' Only the first page of 100 is returned.
         If dataCount > 100 Then
             dataCount = 100
@@ -244,7 +244,7 @@ Partial Public Class ThisAddIn
         Dim finalcout As Integer = dataCount - 1
         Dim i As Integer
         Dim current As Object
-        Dim firstname As String
+        Dim attendees As String
         For i = 0 To finalcout
 
             Name = (objResponse("data")("items")(i)("name").ToString) 'meeting name
@@ -259,17 +259,17 @@ Partial Public Class ThisAddIn
 
             ' A zeroed end time falls back to the start time, so the meeting ends when it starts.
             If ((objResponse("data")("items")(i)("endDateTime") = "0000-00-00 00:00:00")) Then
-                status = (objResponse("data")("items")(i)("startDateTime"))
+                end_date_value = (objResponse("data")("items")(i)("startDateTime"))
             Else
-                status = (objResponse("data")("items")(i)("endDateTime"))
+                end_date_value = (objResponse("data")("items")(i)("endDateTime"))
             End If
 
-            Dim End_dateObj As Date = Date.Parse(status)
+            Dim End_dateObj As Date = Date.Parse(end_date_value)
             End_dateObj = End_dateObj.AddHours(hours)
             End_date = End_dateObj.ToString("yyyy-MM-dd HH:mm:ss")
 
 
-            firstname = ""
+            attendees = ""
             ' Attendees may be missing, empty, or hold no Contact entries. The text stays empty in
             ' each of these cases.
             If Not (objResponse("data")("items")(i)("attendees") Is Nothing) Then
@@ -286,12 +286,12 @@ Partial Public Class ThisAddIn
 
                             ' Each contact is appended as "first last (email) ;" so all attendees
                             ' end up in one string.
-                            firstname = firstname & fname & " " & lname & " " & "(" & email & ") ;"
+                            attendees = attendees & fname & " " & lname & " " & "(" & email & ") ;"
                         Next
                     End If
                 End If
             End If
-            FindMeeitngEmailByName_create(Name, description, location, start, End_date, firstname)
+            FindMeeitngEmailByName_create(Name, description, location, start, End_date, attendees)
 
 
         Next
