@@ -34,9 +34,9 @@ Partial Public NotInheritable Class ThisAddIn
         headerCollection.Add("ZURMO_SESSION_ID: " + session_id)
         headerCollection.Add("ZURMO_TOKEN: " + token)
         headerCollection.Add("ZURMO_API_REQUEST_TYPE: REST")
-        Dim outhof As String = My.Settings.ServerUrl & "/app/index.php/tasks/task/api/search/filter/"
+        Dim requestUri As String = My.Settings.ServerUrl & "/app/index.php/tasks/task/api/search/filter/"
 
-        Dim request3 As HttpWebRequest = CType(WebRequest.Create(outhof), HttpWebRequest)
+        Dim request3 As HttpWebRequest = CType(WebRequest.Create(requestUri), HttpWebRequest)
         ' Assigning Headers replaces the whole collection. Method, Accept, ContentType and
         ' ContentLength are therefore set afterwards through properties, because HttpWebRequest
         ' rejects those as raw headers.
@@ -56,15 +56,15 @@ Partial Public NotInheritable Class ThisAddIn
         Dim sr3 As StreamReader = New StreamReader(stream3)
         Dim data2 As String = sr3.ReadToEnd()
         Dim jsonresponsetask = JsonConvert.DeserializeObject(data2)
-        Dim totaLtasksbrand1 = jsonresponsetask("data")("totalCount")
+        Dim taskCount = jsonresponsetask("data")("totalCount")
         Dim newstatus As String = ""
         ' totalCount counts every match, but only the first page of 100 is returned.
-        If totaLtasksbrand1 > 100 Then
-            totaLtasksbrand1 = 100
+        If taskCount > 100 Then
+            taskCount = 100
         End If
 
         ' totalCount drives the loop, so a count of 0 creates no tasks.
-        For j As Integer = 0 To totaLtasksbrand1 - 1
+        For j As Integer = 0 To taskCount - 1
 
 
             Dim taskname = jsonresponsetask("data")("items")(j)("name").ToString
