@@ -218,17 +218,17 @@ OlCategoryColor.olCategoryColorDarkPurple, OlCategoryShortcutKey.olCategoryShort
         For Each r In recipients
 
             Dim complete_ad = r.Address
-            Dim ckz_typ = r.Type
+            Dim recipient_type = r.Type
 
             ' Type 1, 2 and 3 are Outlook's To, CC and BCC recipient types. Each address is
             ' prefixed with ";", giving for example ";a@x;b@y".
-            If ckz_typ = 1 Then
+            If recipient_type = 1 Then
                 ToCopy = ToCopy & ";" & r.Address
 
-            ElseIf ckz_typ = 2 Then
+            ElseIf recipient_type = 2 Then
                 nocc = nocc & ";" & r.Address
 
-            ElseIf ckz_typ = 3 Then
+            ElseIf recipient_type = 3 Then
                 nbcc = nbcc & ";" & r.Address
             End If
 
@@ -289,14 +289,14 @@ OlCategoryColor.olCategoryColorDarkPurple, OlCategoryShortcutKey.olCategoryShort
         filename = filename.Replace(" ", "")
         Dim filepath As String = path & "\" & filename
 
-        Dim outhofform As String = My.Settings.ServerUrl & "/app/index.php/api/Filemodel/api/CustomPost/"
+        Dim upload_url As String = My.Settings.ServerUrl & "/app/index.php/api/Filemodel/api/CustomPost/"
         Dim session_id As Object = GlobalVariables.session_id
         Dim token As Object = GlobalVariables.token
         Dim datastream As Stream
         Dim obj As Object
         Dim headerbytes() As Byte
         Dim trailingbytes() As Byte
-        Dim fileStream() As Byte
+        Dim fileBytes() As Byte
 
 
         Dim webheadernew1 As WebHeaderCollection = New WebHeaderCollection()
@@ -325,7 +325,7 @@ OlCategoryColor.olCategoryColorDarkPurple, OlCategoryShortcutKey.olCategoryShort
         trailingbytes = _
  System.Text.Encoding.ASCII.GetBytes(vbCrLf + "--" & boundary + "--" & vbCrLf)
 
-        Dim request2 As HttpWebRequest = CType(WebRequest.Create(outhofform), HttpWebRequest)
+        Dim request2 As HttpWebRequest = CType(WebRequest.Create(upload_url), HttpWebRequest)
         request2.Headers = webheadernew1
         request2.ContentType = "multipart/form-data; boundary=" & boundary
         ' Header, file size and trailer must add up to the bytes actually written. The file must
@@ -341,8 +341,8 @@ OlCategoryColor.olCategoryColorDarkPurple, OlCategoryShortcutKey.olCategoryShort
         datastream = request2.GetRequestStream()
         datastream.Write(headerbytes, 0, headerbytes.Length)
 
-        fileStream = My.Computer.FileSystem.ReadAllBytes(filepath)
-        datastream.Write(fileStream, 0, fileStream.Length)
+        fileBytes = My.Computer.FileSystem.ReadAllBytes(filepath)
+        datastream.Write(fileBytes, 0, fileBytes.Length)
 
         datastream.Write(trailingbytes, 0, trailingbytes.Length)
 
@@ -351,10 +351,10 @@ OlCategoryColor.olCategoryColorDarkPurple, OlCategoryShortcutKey.olCategoryShort
         Dim response2 As HttpWebResponse = CType(request2.GetResponse(), HttpWebResponse)
         Dim datastream2 As Stream = response2.GetResponseStream()
         Dim reader2 As StreamReader = New StreamReader(datastream2)
-        Dim datacss2 As String = reader2.ReadToEnd()
+        Dim responseText As String = reader2.ReadToEnd()
         response2.Close()
 
-        obj = JsonConvert.DeserializeObject(datacss2)
+        obj = JsonConvert.DeserializeObject(responseText)
 
         ' Throws or yields Nothing when the reply has no "id".
         form_uplaod_crm = obj("id")
