@@ -28,16 +28,15 @@ Partial Public NotInheritable Class ThisAddIn
         ' Form-encoded search for Task records with one clause on modifiedDateTime. A single reply
         ' carries page 1 with at most 100 items.
         Dim datas As String = "data[search][modelClassName]=Task&data[search][searchAttributeData][clauses][1][attributeName]=modifiedDateTime&data[search][searchAttributeData][clauses][1][operatorType]=greaterThan&data[search][searchAttributeData][clauses][1][value]=" & "2014-08-25" & "&data[search][searchAttributeData][structure]=1&data[pagination][page]=1&data[pagination][pageSize]=100"
-        Dim data1 As String = "pagination[page]=1&pagination[pageSize]=100"
         'Adding the request header fields
         Dim headerCollection As WebHeaderCollection = New WebHeaderCollection()
         headerCollection.Clear()
         headerCollection.Add("ZURMO_SESSION_ID: " + session_id)
         headerCollection.Add("ZURMO_TOKEN: " + token)
         headerCollection.Add("ZURMO_API_REQUEST_TYPE: REST")
-        Dim outhof As String = My.Settings.ServerUrl & "/app/index.php/tasks/task/api/search/filter/"
+        Dim requestUri As String = My.Settings.ServerUrl & "/app/index.php/tasks/task/api/search/filter/"
 
-        Dim request3 As HttpWebRequest = CType(WebRequest.Create(outhof), HttpWebRequest)
+        Dim request3 As HttpWebRequest = CType(WebRequest.Create(requestUri), HttpWebRequest)
         ' Assigning Headers replaces the whole collection. Method, Accept, ContentType and
         ' ContentLength are therefore set afterwards through properties, because HttpWebRequest
         ' rejects those as raw headers.
@@ -57,15 +56,15 @@ Partial Public NotInheritable Class ThisAddIn
         Dim sr3 As StreamReader = New StreamReader(stream3)
         Dim data2 As String = sr3.ReadToEnd()
         Dim jsonresponsetask = JsonConvert.DeserializeObject(data2)
-        Dim totaLtasksbrand1 = jsonresponsetask("data")("totalCount")
+        Dim taskCount = jsonresponsetask("data")("totalCount")
         Dim newstatus As String = ""
         ' totalCount counts every match, but only the first page of 100 is returned.
-        If totaLtasksbrand1 > 100 Then
-            totaLtasksbrand1 = 100
+        If taskCount > 100 Then
+            taskCount = 100
         End If
 
         ' totalCount drives the loop, so a count of 0 creates no tasks.
-        For j As Integer = 0 To totaLtasksbrand1 - 1
+        For j As Integer = 0 To taskCount - 1
 
 
             Dim taskname = jsonresponsetask("data")("items")(j)("name").ToString
@@ -219,17 +218,17 @@ OlCategoryColor.olCategoryColorDarkPurple, OlCategoryShortcutKey.olCategoryShort
         For Each r In recipients
 
             Dim complete_ad = r.Address
-            Dim ckz_typ = r.Type
+            Dim recipient_type = r.Type
 
             ' Type 1, 2 and 3 are Outlook's To, CC and BCC recipient types. Each address is
             ' prefixed with ";", giving for example ";a@x;b@y".
-            If ckz_typ = 1 Then
+            If recipient_type = 1 Then
                 ToCopy = ToCopy & ";" & r.Address
 
-            ElseIf ckz_typ = 2 Then
+            ElseIf recipient_type = 2 Then
                 nocc = nocc & ";" & r.Address
 
-            ElseIf ckz_typ = 3 Then
+            ElseIf recipient_type = 3 Then
                 nbcc = nbcc & ";" & r.Address
             End If
 
@@ -262,7 +261,7 @@ OlCategoryColor.olCategoryColorDarkPurple, OlCategoryShortcutKey.olCategoryShort
                     ' gives 121. oPosition is a String, and "+ 1" converts it to a number.
                     Dim oPosition As String = MyMail.Body.Length
                     Dim oAttachs As Outlook.Attachments = MyMail.Attachments
-                    Dim addatoia As Outlook.Attachment = oAttachs.Add(oFile, , oPosition + 1, oDispName)
+                    oAttachs.Add(oFile, , oPosition + 1, oDispName)
                 End If
 
             Next
@@ -290,14 +289,14 @@ OlCategoryColor.olCategoryColorDarkPurple, OlCategoryShortcutKey.olCategoryShort
         filename = filename.Replace(" ", "")
         Dim filepath As String = path & "\" & filename
 
-        Dim outhofform As String = My.Settings.ServerUrl & "/app/index.php/api/Filemodel/api/CustomPost/"
+        Dim upload_url As String = My.Settings.ServerUrl & "/app/index.php/api/Filemodel/api/CustomPost/"
         Dim session_id As Object = GlobalVariables.session_id
         Dim token As Object = GlobalVariables.token
         Dim datastream As Stream
         Dim obj As Object
         Dim headerbytes() As Byte
         Dim trailingbytes() As Byte
-        Dim fileStream() As Byte
+        Dim fileBytes() As Byte
 
 
         Dim webheadernew1 As WebHeaderCollection = New WebHeaderCollection()
@@ -326,7 +325,7 @@ OlCategoryColor.olCategoryColorDarkPurple, OlCategoryShortcutKey.olCategoryShort
         trailingbytes = _
  System.Text.Encoding.ASCII.GetBytes(vbCrLf + "--" & boundary + "--" & vbCrLf)
 
-        Dim request2 As HttpWebRequest = CType(WebRequest.Create(outhofform), HttpWebRequest)
+        Dim request2 As HttpWebRequest = CType(WebRequest.Create(upload_url), HttpWebRequest)
         request2.Headers = webheadernew1
         request2.ContentType = "multipart/form-data; boundary=" & boundary
         ' Header, file size and trailer must add up to the bytes actually written. The file must
@@ -342,8 +341,8 @@ OlCategoryColor.olCategoryColorDarkPurple, OlCategoryShortcutKey.olCategoryShort
         datastream = request2.GetRequestStream()
         datastream.Write(headerbytes, 0, headerbytes.Length)
 
-        fileStream = My.Computer.FileSystem.ReadAllBytes(filepath)
-        datastream.Write(fileStream, 0, fileStream.Length)
+        fileBytes = My.Computer.FileSystem.ReadAllBytes(filepath)
+        datastream.Write(fileBytes, 0, fileBytes.Length)
 
         datastream.Write(trailingbytes, 0, trailingbytes.Length)
 
@@ -352,10 +351,10 @@ OlCategoryColor.olCategoryColorDarkPurple, OlCategoryShortcutKey.olCategoryShort
         Dim response2 As HttpWebResponse = CType(request2.GetResponse(), HttpWebResponse)
         Dim datastream2 As Stream = response2.GetResponseStream()
         Dim reader2 As StreamReader = New StreamReader(datastream2)
-        Dim datacss2 As String = reader2.ReadToEnd()
+        Dim responseText As String = reader2.ReadToEnd()
         response2.Close()
 
-        obj = JsonConvert.DeserializeObject(datacss2)
+        obj = JsonConvert.DeserializeObject(responseText)
 
         ' Throws or yields Nothing when the reply has no "id".
         form_uplaod_crm = obj("id")
