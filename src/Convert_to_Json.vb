@@ -8,31 +8,26 @@ Public Class Convert_to_Json
     ''' </summary>
     Public Shared Function Convert_contact_To_Json(ByVal json As String) As CrmInfoModel.RootObject
         ' Contact info IN JSON FORMATE
-        Dim OBJ As CrmInfoModel.RootObject = JsonConvert.DeserializeObject(Of CrmInfoModel.RootObject)(json)
-        Return OBJ
+        Return JsonConvert.DeserializeObject(Of CrmInfoModel.RootObject)(json)
     End Function
 
     Public Shared Function Convert_Appointment_To_Json(ByVal json As String) As Modcalendarappo.AppointmentRootObject
         ' Appointments info IN JSON FORMATE
-        Dim OBJ As Modcalendarappo.AppointmentRootObject = JsonConvert.DeserializeObject(Of Modcalendarappo.AppointmentRootObject)(json)
-        Return OBJ
+        Return JsonConvert.DeserializeObject(Of Modcalendarappo.AppointmentRootObject)(json)
     End Function
     Public Shared Function Convert_Task_To_Json(ByVal json As String) As Modtasks.TasksRootObject
         ' Tasks info IN JSON FORMATE
-        Dim OBJ As Modtasks.TasksRootObject = JsonConvert.DeserializeObject(Of Modtasks.TasksRootObject)(json)
-        Return OBJ
+        Return JsonConvert.DeserializeObject(Of Modtasks.TasksRootObject)(json)
     End Function
 
     Public Shared Function Convert_Document_To_Json(ByVal json As String) As ModDocuments.DocumentRootObject
         ' Documents info In JSON FORMATE
-        Dim OBJ As ModDocuments.DocumentRootObject = JsonConvert.DeserializeObject(Of ModDocuments.DocumentRootObject)(json)
-        Return OBJ
+        Return JsonConvert.DeserializeObject(Of ModDocuments.DocumentRootObject)(json)
     End Function
 
     Public Shared Function Convert_Category_To_Json(ByVal json As String) As ModCategory.CategoryRootObject
         ' Category info In JSON FORMATE
-        Dim OBJ As ModCategory.CategoryRootObject = JsonConvert.DeserializeObject(Of ModCategory.CategoryRootObject)(json)
-        Return OBJ
+        Return JsonConvert.DeserializeObject(Of ModCategory.CategoryRootObject)(json)
     End Function
     ''' <summary>
     ''' Fields absent from the reply keep their default values and unknown fields are ignored, so a
@@ -40,8 +35,6 @@ Public Class Convert_to_Json
     ''' </summary>
     Public Shared Function Convert_Config_To_Json(ByVal json As String) As Config.ConfigRootObject
         ' Config info In JSON FORMATE
-        Dim OBJ As Config.ConfigRootObject = JsonConvert.DeserializeObject(Of Config.ConfigRootObject)(json)
-
-        Return OBJ
+        Return JsonConvert.DeserializeObject(Of Config.ConfigRootObject)(json)
     End Function
 End Class
