@@ -44,7 +44,6 @@ Public Class GlobalVariables
                 responseString = sr.ReadToEnd
             End Using
 
-            Dim json_items As Object
             datas = JsonConvert.DeserializeObject(responseString)
             result = datas.Item("status")
             If result = "SUCCESS" Then
@@ -110,7 +109,6 @@ Public Class GlobalVariables
             Using sr As New StreamReader((response.GetResponseStream))
                 responseString = sr.ReadToEnd
             End Using
-            Dim json_items As Object
             datas = JsonConvert.DeserializeObject(responseString)
             result = datas.Item("status")
             If Not result = "SUCCESS" Then
@@ -158,7 +156,6 @@ Public Class GlobalVariables
         Using sr As New StreamReader((response.GetResponseStream))
             responseString = sr.ReadToEnd
         End Using
-        Dim json_items As Object
         datas = JsonConvert.DeserializeObject(responseString)
         result = datas.Item("status")
         If Not result = "SUCCESS" Then
@@ -173,14 +170,11 @@ Public Class GlobalVariables
 
     Public Shared Sub getdatetimeserver()
         Dim resultString As String
-        Dim datas As Object
         Dim request As HttpWebRequest
         Dim response As HttpWebResponse
-        Dim responseString As String
         Dim session_id_datetime As Object
         Dim token_datetime As Object
         Dim URL As String
-        Dim url_value As Object
         Dim url_time As String
         Dim date_coming_data As Date
         Dim currentDateTime As Date
@@ -231,7 +225,7 @@ Public Class GlobalVariables
         Dim URL, URL_value As String
         Dim session_id_account, token_account As Object
 
-        Dim account_id, account_name, payload As Object
+        Dim account_id, account_name As Object
         Dim i As Integer
 
         If My.Settings.ServerUrl = "" Then
@@ -261,7 +255,6 @@ Public Class GlobalVariables
 
                 responseString = sr.ReadToEnd
             End Using
-            Dim json_items As Object
             datas = JsonConvert.DeserializeObject(responseString)
             result_count = datas.Item("data").Item("totalCount")
             If result_count > 0 Then
@@ -295,7 +288,7 @@ Public Class GlobalVariables
         Dim URL, URL_value As String
         Dim session_id_opp, token_opp As Object
 
-        Dim opp_id, opp_name, opp_account_id, payload As Object
+        Dim opp_id, opp_name, opp_account_id As Object
         Dim i As Integer
 
         If My.Settings.ServerUrl = "" Then
@@ -324,7 +317,6 @@ Public Class GlobalVariables
 
                 responseString = sr.ReadToEnd
             End Using
-            Dim json_items As Object
             datas = JsonConvert.DeserializeObject(responseString)
             result_count = datas.Item("data").Item("totalCount")
 
@@ -382,7 +374,6 @@ Public Class GlobalVariables
         Dim sResponse As String = Reader.ReadToEnd()
         Dim jsonResult As Object = JsonConvert.DeserializeObject(sResponse)
         Dim Future_creds As Object
-        Dim id As String
         For Each Item As Object In jsonResult
             Future_creds = Item.Item("item_id")
 
@@ -427,7 +418,6 @@ Public Class GlobalVariables
         Dim sResponse As String = Reader.ReadToEnd()
         Dim jsonResult As Object = JsonConvert.DeserializeObject(sResponse)
         Dim Future_creds As Object
-        Dim id As String
         For Each Item As Object In jsonResult
             Future_creds = Item.Item("item_id")
 
@@ -440,15 +430,12 @@ Public Class GlobalVariables
 
 
     Public Shared Function get_conversation_account(ByVal conversation_id As String)
-        Dim task As String
         Dim session_id_account As Object
         Dim token_account As Object
         Dim postData As String
         Dim header_collection As New WebHeaderCollection
         Dim URL_value As String
-        Dim request As HttpWebRequest
 
-        Dim datas As Object
         session_id_account = GlobalVariables.session_id
         token_account = GlobalVariables.token
 
@@ -479,8 +466,6 @@ Public Class GlobalVariables
         Dim sResponse As String = Reader.ReadToEnd()
         objResponse.Close()
         Dim jsonResult As Object = JsonConvert.DeserializeObject(sResponse)
-        Dim Future_creds As Object
-        Dim id As String
         account_id = ""
         If jsonResult.count > 0 Then
             If Not jsonResult(0).item("id") = "" Then
@@ -500,15 +485,12 @@ Public Class GlobalVariables
     End Function
 
     Public Shared Function get_conversation_opportunity(ByVal conversation_id As String)
-        Dim task As String
         Dim session_id_opportunity As Object
         Dim token_opportunity As Object
         Dim postData As String
         Dim header_collection As New WebHeaderCollection
         Dim URL_value As String
-        Dim request As HttpWebRequest
 
-        Dim datas As Object
         session_id_opportunity = GlobalVariables.session_id
         token_opportunity = GlobalVariables.token
 
@@ -539,8 +521,6 @@ Public Class GlobalVariables
         Dim sResponse As String = Reader.ReadToEnd()
         objResponse.Close()
         Dim jsonResult As Object = JsonConvert.DeserializeObject(sResponse)
-        Dim Future_creds As Object
-        Dim id As String
         opportunity_id = ""
         If jsonResult.count > 0 Then
             If Not jsonResult(0).item("id") = "" Then
@@ -566,10 +546,7 @@ Public Class GlobalVariables
         Dim token_comment As Object
         Dim postData As String
         Dim header_collection As New WebHeaderCollection
-        Dim URL_value As String
-        Dim request As HttpWebRequest
 
-        Dim datas As Object
         Dim comment_id As Object
         Dim server_url As String
         session_id_comment = GlobalVariables.session_id
