@@ -373,15 +373,15 @@ Public Class GlobalVariables
         Dim Reader As New IO.StreamReader(objStream)
         Dim sResponse As String = Reader.ReadToEnd()
         Dim jsonResult As Object = JsonConvert.DeserializeObject(sResponse)
-        Dim Future_creds As Object
+        Dim securable_id As Object
         For Each Item As Object In jsonResult
-            Future_creds = Item.Item("item_id")
+            securable_id = Item.Item("item_id")
 
         Next
         Reader.Close()
         objStream.Close()
         objResponse.Close()
-        Return Future_creds
+        Return securable_id
     End Function
 
     Public Shared Function get_mavincrm_oppertunity_securable_id(ByVal selectedOppertunityid As Integer)
@@ -417,15 +417,15 @@ Public Class GlobalVariables
         Dim Reader As New IO.StreamReader(objStream)
         Dim sResponse As String = Reader.ReadToEnd()
         Dim jsonResult As Object = JsonConvert.DeserializeObject(sResponse)
-        Dim Future_creds As Object
+        Dim securable_id As Object
         For Each Item As Object In jsonResult
-            Future_creds = Item.Item("item_id")
+            securable_id = Item.Item("item_id")
 
         Next
         Reader.Close()
         objStream.Close()
         objResponse.Close()
-        Return Future_creds
+        Return securable_id
     End Function
 
 
