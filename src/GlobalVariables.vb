@@ -329,8 +329,8 @@ Public Class GlobalVariables
                     opp_id = datas.item("data").item("items").item(i).item("id")
                     opp_name = datas.item("data").item("items").item(i).item("name")
                     opp_account_id = datas.item("data").item("items").item(i).item("account").item("id")
-                    Dim oldaccountsArray() As Object = {opp_id, opp_name, opp_account_id}
-                    mavincrmOppertunities.Add(CInt(opp_id), oldaccountsArray)
+                    Dim opp_fields() As Object = {opp_id, opp_name, opp_account_id}
+                    mavincrmOppertunities.Add(CInt(opp_id), opp_fields)
 
                 Next
 
