@@ -643,7 +643,6 @@ Public Class GlobalVariables
         Dim objStream As IO.Stream
         Dim os As IO.Stream
         Dim fileName As Object
-        Dim fileName_data As Object
         Dim fileData_data As Object
 
         Dim allAttachNames As Object
@@ -660,8 +659,7 @@ Public Class GlobalVariables
                 System.IO.Directory.CreateDirectory(filedirectory)
             End If
             fileName = currentAttachment.FileName
-            fileName_data = fileName.Replace(" ", "")
-            fileName = fileName_data
+            fileName = fileName.Replace(" ", "")
             file_name_now = "C:\Mavincrm_outlook_attachments" & "\" & fileName
             fileData_data = Convert.ToBase64String(System.IO.File.ReadAllBytes(file_name_now))
             allAttachNames = allAttachNames & "&data[0][attachments][" & attachCount & "][filename]=" & FormEncode(fileName)
