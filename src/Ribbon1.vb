@@ -1,4 +1,3 @@
-Imports System.Deployment.Internal.CodeSigning
 Imports System.IO
 Imports System.Net
 Imports System.Text
@@ -6,7 +5,6 @@ Imports Microsoft.Office.Core
 Imports Microsoft.Office.Interop
 Imports Microsoft.Office.Tools.Ribbon
 Imports Newtonsoft.Json
-Imports OutlookAddIn2.Form1
 
 Partial Public Class Ribbon1
 
