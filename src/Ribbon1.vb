@@ -169,10 +169,10 @@ Partial Public Class Ribbon1
             Dim reader = New System.IO.StreamReader(stream)
             Dim response_cont = reader.ReadToEnd()
             responses.Close()
-            Dim current_country_list = JsonConvert.DeserializeObject(response_cont)
+            Dim conversation_search_result = JsonConvert.DeserializeObject(response_cont)
             ' totalCount decides the path: above zero updates the first matching conversation,
             ' zero creates a new one.
-            Dim con_total As Object = current_country_list("data")("totalCount")
+            Dim con_total As Object = conversation_search_result("data")("totalCount")
             Dim client_status As String = regs.FormRegion3.ComboBox1.Text
             Dim opportunity_status As String = regs.FormRegion3.ComboBox2.Text
             Dim pipeline_storage As String = regs.FormRegion3.ComboBox3.Text
@@ -193,7 +193,7 @@ Partial Public Class Ribbon1
             Dim url1 As String = ""
             Dim update As Integer = 0
             If con_total > 0 Then
-                Dim conv_id = current_country_list("data")("items")(0)("id")
+                Dim conv_id = conversation_search_result("data")("items")(0)("id")
                 Dim existing_client_id As Object
                 Dim existing_opportunity_id As Object
                 If client_status <> "Not Accessible" Then
@@ -298,11 +298,11 @@ Partial Public Class Ribbon1
                     Dim reader1 = New System.IO.StreamReader(stream1)
                     Dim response_cont1 = reader1.ReadToEnd()
                     responses2.Close()
-                    Dim current_country_list1 = JsonConvert.DeserializeObject(response_cont1)
+                    Dim user_search_result = JsonConvert.DeserializeObject(response_cont1)
                     ' Users who match are added only as participants and never appear in the
                     ' contacted string.
-                    If current_country_list1("data")("users").count > 0 Then
-                        Dim user_id = current_country_list1("data")("users")(0)("id")
+                    If user_search_result("data")("users").count > 0 Then
+                        Dim user_id = user_search_result("data")("users")(0)("id")
                         Dim post4 As String = "data[id]=" & user_id & "&data[con_id]=" & cur_id
                         Dim headers8 = New WebHeaderCollection()
                         headers8.Clear()
@@ -343,13 +343,13 @@ Partial Public Class Ribbon1
                         Using sr As New StreamReader(request_response_c.GetResponseStream())
                             request_reader = sr.ReadToEnd()
                         End Using
-                        Dim current_country_list2 = JsonConvert.DeserializeObject(request_reader)
-                        Dim count = current_country_list2("data")("totalCount")
+                        Dim contact_search_result = JsonConvert.DeserializeObject(request_reader)
+                        Dim count = contact_search_result("data")("totalCount")
                         If count > 0 Then
 
-                            Dim firstname As Object = current_country_list2("data")("items")(0)("firstName")
-                            Dim lastname As Object = current_country_list2("data")("items")(0)("lastName")
-                            Dim user_id As Object = current_country_list2("data")("items")(0)("id")
+                            Dim firstname As Object = contact_search_result("data")("items")(0)("firstName")
+                            Dim lastname As Object = contact_search_result("data")("items")(0)("lastName")
+                            Dim user_id As Object = contact_search_result("data")("items")(0)("id")
                             ' Entries take the form first*last*id and are separated by ";". For
                             ' example, two contacts give "Ann*Lee*12;Bo*Ng*40". A recipient with
                             ' no contact match is added as its bare address.
