@@ -130,14 +130,14 @@ Partial Public Class Ribbon1
             ' second colon is dropped. A subject with no colon stays whole in element 0 and is
             ' treated as new.
             Dim splitted_subject As Object = subject.Split(": ")
-            Dim conversation_id As Object
+            Dim comment_id As Object
             If splitted_subject(0) = "RE" Then
                 subject = splitted_subject(1)
                 subject = Trim(subject)
                 Dim subject_prefix As Object = splitted_subject(0)
-                ' conversation_id is set only on the reply path, and only the reply update below
+                ' comment_id is set only on the reply path, and only the reply update below
                 ' uses it.
-                conversation_id = GlobalVariables.get_comment_id(body)
+                comment_id = GlobalVariables.get_comment_id(body)
             Else
                 subject = subject
                 Dim subject_prefix As Object = splitted_subject(0)
@@ -218,9 +218,9 @@ Partial Public Class Ribbon1
                 If splitted_subject(0) = "RE" Then
                     url1 = My.Settings.ServerUrl & "/app/index.php/api/Conversation/api/CustomUpdate/"
                     If regs.FormRegion3.CheckBox1.Checked = True Then
-                        post = "data[0][id]=" & conv_id & "&data[0][modelRelations][comments][0][action]=add&data[0][modelRelations][comments][0][modelId]=" & conversation_id & "&data[0][modelRelations][comments][0][modelClassName]=Comment&data[0][pipelineStorage]=" & FormValue(pipeline_storage) & "&data[0][salesTerritory]=" & FormValue(sales_territory) & "&data[0][timeframe]=" & FormValue(timeframe) & "&data[0][modelRelations][conversationItems][0][action]=add&data[0][modelRelations][conversationItems][0][modelId]=" & account_id & "&data[0][modelRelations][conversationItems][0][modelClassName]=Account&data[0][modelRelations][conversationItems][1][action]=add&data[0][modelRelations][conversationItems][1][modelId]=" & opportunities_id & "&data[0][modelRelations][conversationItems][1][modelClassName]=Opportunity"
+                        post = "data[0][id]=" & conv_id & "&data[0][modelRelations][comments][0][action]=add&data[0][modelRelations][comments][0][modelId]=" & comment_id & "&data[0][modelRelations][comments][0][modelClassName]=Comment&data[0][pipelineStorage]=" & FormValue(pipeline_storage) & "&data[0][salesTerritory]=" & FormValue(sales_territory) & "&data[0][timeframe]=" & FormValue(timeframe) & "&data[0][modelRelations][conversationItems][0][action]=add&data[0][modelRelations][conversationItems][0][modelId]=" & account_id & "&data[0][modelRelations][conversationItems][0][modelClassName]=Account&data[0][modelRelations][conversationItems][1][action]=add&data[0][modelRelations][conversationItems][1][modelId]=" & opportunities_id & "&data[0][modelRelations][conversationItems][1][modelClassName]=Opportunity"
                     Else
-                        post = "data[0][id]=" & conv_id & "&data[0][modelRelations][comments][0][action]=add&data[0][modelRelations][comments][0][modelId]=" & conversation_id & "&data[0][modelRelations][comments][0][modelClassName]=Comment&data[0][pipelineStorage]=" & FormValue(pipeline_storage) & "&data[0][salesTerritory]=" & FormValue(sales_territory) & "&data[0][timeframe]=" & FormValue(timeframe) & ""
+                        post = "data[0][id]=" & conv_id & "&data[0][modelRelations][comments][0][action]=add&data[0][modelRelations][comments][0][modelId]=" & comment_id & "&data[0][modelRelations][comments][0][modelClassName]=Comment&data[0][pipelineStorage]=" & FormValue(pipeline_storage) & "&data[0][salesTerritory]=" & FormValue(sales_territory) & "&data[0][timeframe]=" & FormValue(timeframe) & ""
                     End If
                     FormRegion3.create_outlook_email_in_mavincrm_as_onversation_with_attachment(session_id, token, post, url1, update)
                 ElseIf Not existing_client_id = "" Then
