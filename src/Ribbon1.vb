@@ -349,15 +349,15 @@ Partial Public Class Ribbon1
 
                             Dim firstname As Object = contact_search_result("data")("items")(0)("firstName")
                             Dim lastname As Object = contact_search_result("data")("items")(0)("lastName")
-                            Dim user_id As Object = contact_search_result("data")("items")(0)("id")
+                            Dim contact_id As Object = contact_search_result("data")("items")(0)("id")
                             ' Entries take the form first*last*id and are separated by ";". For
                             ' example, two contacts give "Ann*Lee*12;Bo*Ng*40". A recipient with
                             ' no contact match is added as its bare address.
-                            Dim email_string As Object = firstname & "*" & lastname & "*" & user_id
+                            Dim contact_entry As Object = firstname & "*" & lastname & "*" & contact_id
                             If emailstring = "" Then
-                                emailstring = email_string
+                                emailstring = contact_entry
                             Else
-                                emailstring = emailstring & ";" & email_string
+                                emailstring = emailstring & ";" & contact_entry
                             End If
                         Else
                             If emailstring = "" Then
