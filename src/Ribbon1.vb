@@ -435,8 +435,8 @@ Partial Public Class Ribbon1
     ''' </summary>
     Private Sub Button1_Click(sender As Object, e As RibbonControlEventArgs) Handles Button1.Click
 
-        Dim br As Boolean = ThisAddIn.CheckForInternetConnection()
-        If br = True Then
+        Dim connected As Boolean = ThisAddIn.CheckForInternetConnection()
+        If connected = True Then
 
             Access_Form_Regions_ByInspector()
         Else
