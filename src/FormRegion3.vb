@@ -381,7 +381,6 @@ Partial Public Class FormRegion3
                         subject = Trim(subject)
                         id = get_comment_id(body)
                     Else
-                        subject = subject
                         id = result(0)
 
                     End If

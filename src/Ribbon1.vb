@@ -139,7 +139,6 @@ Partial Public Class Ribbon1
                 ' uses it.
                 comment_id = GlobalVariables.get_comment_id(body)
             Else
-                subject = subject
                 Dim subject_prefix As Object = splitted_subject(0)
             End If
 
