@@ -222,7 +222,7 @@ Partial Public Class FormRegion3
                 Dim opportunity_id_search = opportunity_id
 
                 counter_update = 0
-                For Each fruit As Object In mavincrmOppertunities.keys
+                For Each opportunity_key As Object In mavincrmOppertunities.keys
                     Dim connection_account_name As Object
                     Dim connection_opportunity_name As Object
                     Dim connection_opportunity_id As Integer
@@ -231,7 +231,7 @@ Partial Public Class FormRegion3
                     ' account name and opportunity id and must convert to Integer. Position 1 is
                     ' the opportunity name and position 2 the account id. Example: (12, "Big
                     ' deal", 7) with account 7 adds "Big deal" with value 12.
-                    For Each prop As Object In mavincrmOppertunities(fruit)
+                    For Each prop As Object In mavincrmOppertunities(opportunity_key)
                         If counter_insert = 0 Then
                             connection_account_name = prop
                         End If
@@ -312,12 +312,12 @@ Partial Public Class FormRegion3
 
         Dim counter_insert As Integer
         Dim connection_account_name As Object
-        For Each fruit As Object In mavincrmAccountKey.keys
+        For Each opportunity_key As Object In mavincrmAccountKey.keys
             Dim connection_opportunity_name As Object
             Dim connection_opportunity_id As Integer
             counter_insert = 0
 
-            For Each prop As Object In mavincrmAccountitem(fruit)
+            For Each prop As Object In mavincrmAccountitem(opportunity_key)
                 If counter_insert = 0 Then
                     connection_account_name = prop
                 End If
