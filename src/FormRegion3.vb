@@ -307,17 +307,14 @@ Partial Public Class FormRegion3
         Dim search_sting = ComboBox1.Text
         Dim search_id = ComboBox1.SelectedItem.Value
 
-        Dim mavincrmAccountKey = mavincrmOppertunities
-        Dim mavincrmAccountitem = mavincrmOppertunities
-
         Dim counter_insert As Integer
         Dim connection_account_name As Object
-        For Each opportunity_key As Object In mavincrmAccountKey.keys
+        For Each opportunity_key As Object In mavincrmOppertunities.keys
             Dim connection_opportunity_name As Object
             Dim connection_opportunity_id As Integer
             counter_insert = 0
 
-            For Each prop As Object In mavincrmAccountitem(opportunity_key)
+            For Each prop As Object In mavincrmOppertunities(opportunity_key)
                 If counter_insert = 0 Then
                     connection_account_name = prop
                 End If
