@@ -149,9 +149,9 @@ Partial Public Class FormRegion3
         header.Add("ZURMO_SESSION_ID: " & session_id)
         header.Add("ZURMO_TOKEN: " & token)
         header.Add("ZURMO_API_REQUEST_TYPE: REST")
-        Dim sUrl_campaign As String = My.Settings.ServerUrl & "/app/index.php/api/Conversation/api/search/filter/"
+        Dim sUrl_search As String = My.Settings.ServerUrl & "/app/index.php/api/Conversation/api/search/filter/"
 
-        Dim request = DirectCast(HttpWebRequest.Create(sUrl_campaign), HttpWebRequest)
+        Dim request = DirectCast(HttpWebRequest.Create(sUrl_search), HttpWebRequest)
         request.Headers = header
         request.Method = "POST"
         request.Accept = "application/json"
@@ -397,9 +397,9 @@ Partial Public Class FormRegion3
                     header.Add("ZURMO_SESSION_ID: " & session_id)
                     header.Add("ZURMO_TOKEN: " & token)
                     header.Add("ZURMO_API_REQUEST_TYPE: REST")
-                    Dim sUrl_campaign As String = My.Settings.ServerUrl & "/app/index.php/api/Conversation/api/search/filter/"
+                    Dim sUrl_search As String = My.Settings.ServerUrl & "/app/index.php/api/Conversation/api/search/filter/"
 
-                    Dim request = DirectCast(HttpWebRequest.Create(sUrl_campaign), HttpWebRequest)
+                    Dim request = DirectCast(HttpWebRequest.Create(sUrl_search), HttpWebRequest)
                     request.Headers = header
                     request.Method = "POST"
                     request.Accept = "application/json"
