@@ -72,8 +72,8 @@ Partial Public Class FormRegion3
 
         ' Keys and items are read by the same index, pairing each display name with its account
         ' key.
-        For mavincrmAccount As Object = 0 To mavincrmAccounts.Count - 1
-            ComboBox1.Items.Add(New MyListItem(mavincrmAccountitem(mavincrmAccount), mavincrmAccountKey(mavincrmAccount)))
+        For mavincrmAccountIndex As Object = 0 To mavincrmAccounts.Count - 1
+            ComboBox1.Items.Add(New MyListItem(mavincrmAccountitem(mavincrmAccountIndex), mavincrmAccountKey(mavincrmAccountIndex)))
         Next
 
         If Not new_subject Is Nothing Then
@@ -205,11 +205,11 @@ Partial Public Class FormRegion3
                 Dim mavincrmAccountitem = mavincrmAccounts.Items()
                 Dim selected_index As Integer
                 Dim selected_index_cmbx2 As Integer
-                For mavincrmAccount As Object = 0 To mavincrmAccounts.Count - 1
-                    If mavincrmAccountKey(mavincrmAccount) = account_id Then
-                        selected_index = mavincrmAccount
+                For mavincrmAccountIndex As Object = 0 To mavincrmAccounts.Count - 1
+                    If mavincrmAccountKey(mavincrmAccountIndex) = account_id Then
+                        selected_index = mavincrmAccountIndex
                     End If
-                    ComboBox1.Items.Add(New MyListItem(mavincrmAccountitem(mavincrmAccount), mavincrmAccountKey(mavincrmAccount)))
+                    ComboBox1.Items.Add(New MyListItem(mavincrmAccountitem(mavincrmAccountIndex), mavincrmAccountKey(mavincrmAccountIndex)))
                 Next
 
                 ' Setting the index raises ComboBox1_SelectedIndexChanged, which enables ComboBox2
