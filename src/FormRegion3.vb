@@ -547,11 +547,10 @@ Partial Public Class FormRegion3
         requestcampaign.ContentLength = byteData.Length
         Dim postStreamcampaign As Stream = requestcampaign.GetRequestStream()
         postStreamcampaign.Write(byteData, 0, byteData.Length)
-        Dim inserted_id = ""
         postStreamcampaign.Close()
         requestcampaign.GetResponse().Close()
         MsgBox("Conversation updated")
-        Return inserted_id
+        Return ""
     End Function
 
     ''' <summary>
