@@ -304,7 +304,6 @@ Partial Public Class FormRegion3
         ComboBox2.Enabled = True
         ComboBox2.Items.Clear()
 
-        Dim search_sting = ComboBox1.Text
         Dim search_id = ComboBox1.SelectedItem.Value
 
         Dim counter_insert As Integer
