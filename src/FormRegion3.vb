@@ -72,8 +72,8 @@ Partial Public Class FormRegion3
 
         ' Keys and items are read by the same index, pairing each display name with its account
         ' key.
-        For mavincrmAccount As Object = 0 To mavincrmAccounts.Count - 1
-            ComboBox1.Items.Add(New MyListItem(mavincrmAccountitem(mavincrmAccount), mavincrmAccountKey(mavincrmAccount)))
+        For mavincrmAccountIndex As Object = 0 To mavincrmAccounts.Count - 1
+            ComboBox1.Items.Add(New MyListItem(mavincrmAccountitem(mavincrmAccountIndex), mavincrmAccountKey(mavincrmAccountIndex)))
         Next
 
         If Not new_subject Is Nothing Then
@@ -149,9 +149,9 @@ Partial Public Class FormRegion3
         header.Add("ZURMO_SESSION_ID: " & session_id)
         header.Add("ZURMO_TOKEN: " & token)
         header.Add("ZURMO_API_REQUEST_TYPE: REST")
-        Dim sUrl_campaign As String = My.Settings.ServerUrl & "/app/index.php/api/Conversation/api/search/filter/"
+        Dim sUrl_search As String = My.Settings.ServerUrl & "/app/index.php/api/Conversation/api/search/filter/"
 
-        Dim request = DirectCast(HttpWebRequest.Create(sUrl_campaign), HttpWebRequest)
+        Dim request = DirectCast(HttpWebRequest.Create(sUrl_search), HttpWebRequest)
         request.Headers = header
         request.Method = "POST"
         request.Accept = "application/json"
@@ -205,11 +205,11 @@ Partial Public Class FormRegion3
                 Dim mavincrmAccountitem = mavincrmAccounts.Items()
                 Dim selected_index As Integer
                 Dim selected_index_cmbx2 As Integer
-                For mavincrmAccount As Object = 0 To mavincrmAccounts.Count - 1
-                    If mavincrmAccountKey(mavincrmAccount) = account_id Then
-                        selected_index = mavincrmAccount
+                For mavincrmAccountIndex As Object = 0 To mavincrmAccounts.Count - 1
+                    If mavincrmAccountKey(mavincrmAccountIndex) = account_id Then
+                        selected_index = mavincrmAccountIndex
                     End If
-                    ComboBox1.Items.Add(New MyListItem(mavincrmAccountitem(mavincrmAccount), mavincrmAccountKey(mavincrmAccount)))
+                    ComboBox1.Items.Add(New MyListItem(mavincrmAccountitem(mavincrmAccountIndex), mavincrmAccountKey(mavincrmAccountIndex)))
                 Next
 
                 ' Setting the index raises ComboBox1_SelectedIndexChanged, which enables ComboBox2
@@ -222,7 +222,7 @@ Partial Public Class FormRegion3
                 Dim opportunity_id_search = opportunity_id
 
                 counter_update = 0
-                For Each fruit As Object In mavincrmOppertunities.keys
+                For Each opportunity_key As Object In mavincrmOppertunities.keys
                     Dim connection_account_name As Object
                     Dim connection_opportunity_name As Object
                     Dim connection_opportunity_id As Integer
@@ -231,7 +231,7 @@ Partial Public Class FormRegion3
                     ' account name and opportunity id and must convert to Integer. Position 1 is
                     ' the opportunity name and position 2 the account id. Example: (12, "Big
                     ' deal", 7) with account 7 adds "Big deal" with value 12.
-                    For Each prop As Object In mavincrmOppertunities(fruit)
+                    For Each prop As Object In mavincrmOppertunities(opportunity_key)
                         If counter_insert = 0 Then
                             connection_account_name = prop
                         End If
@@ -304,20 +304,16 @@ Partial Public Class FormRegion3
         ComboBox2.Enabled = True
         ComboBox2.Items.Clear()
 
-        Dim search_sting = ComboBox1.Text
         Dim search_id = ComboBox1.SelectedItem.Value
-
-        Dim mavincrmAccountKey = mavincrmOppertunities
-        Dim mavincrmAccountitem = mavincrmOppertunities
 
         Dim counter_insert As Integer
         Dim connection_account_name As Object
-        For Each fruit As Object In mavincrmAccountKey.keys
+        For Each opportunity_key As Object In mavincrmOppertunities.keys
             Dim connection_opportunity_name As Object
             Dim connection_opportunity_id As Integer
             counter_insert = 0
 
-            For Each prop As Object In mavincrmAccountitem(fruit)
+            For Each prop As Object In mavincrmOppertunities(opportunity_key)
                 If counter_insert = 0 Then
                     connection_account_name = prop
                 End If
@@ -381,7 +377,6 @@ Partial Public Class FormRegion3
                         subject = Trim(subject)
                         id = get_comment_id(body)
                     Else
-                        subject = subject
                         id = result(0)
 
                     End If
@@ -401,9 +396,9 @@ Partial Public Class FormRegion3
                     header.Add("ZURMO_SESSION_ID: " & session_id)
                     header.Add("ZURMO_TOKEN: " & token)
                     header.Add("ZURMO_API_REQUEST_TYPE: REST")
-                    Dim sUrl_campaign As String = My.Settings.ServerUrl & "/app/index.php/api/Conversation/api/search/filter/"
+                    Dim sUrl_search As String = My.Settings.ServerUrl & "/app/index.php/api/Conversation/api/search/filter/"
 
-                    Dim request = DirectCast(HttpWebRequest.Create(sUrl_campaign), HttpWebRequest)
+                    Dim request = DirectCast(HttpWebRequest.Create(sUrl_search), HttpWebRequest)
                     request.Headers = header
                     request.Method = "POST"
                     request.Accept = "application/json"
@@ -551,11 +546,10 @@ Partial Public Class FormRegion3
         requestcampaign.ContentLength = byteData.Length
         Dim postStreamcampaign As Stream = requestcampaign.GetRequestStream()
         postStreamcampaign.Write(byteData, 0, byteData.Length)
-        Dim inserted_id = ""
         postStreamcampaign.Close()
         requestcampaign.GetResponse().Close()
         MsgBox("Conversation updated")
-        Return inserted_id
+        Return ""
     End Function
 
     ''' <summary>

@@ -1,4 +1,3 @@
-Imports System.Deployment.Internal.CodeSigning
 Imports System.IO
 Imports System.Net
 Imports System.Text
@@ -6,7 +5,6 @@ Imports Microsoft.Office.Core
 Imports Microsoft.Office.Interop
 Imports Microsoft.Office.Tools.Ribbon
 Imports Newtonsoft.Json
-Imports OutlookAddIn2.Form1
 
 Partial Public Class Ribbon1
 
@@ -132,16 +130,15 @@ Partial Public Class Ribbon1
             ' second colon is dropped. A subject with no colon stays whole in element 0 and is
             ' treated as new.
             Dim splitted_subject As Object = subject.Split(": ")
-            Dim conversation_id As Object
+            Dim comment_id As Object
             If splitted_subject(0) = "RE" Then
                 subject = splitted_subject(1)
                 subject = Trim(subject)
                 Dim subject_prefix As Object = splitted_subject(0)
-                ' conversation_id is set only on the reply path, and only the reply update below
+                ' comment_id is set only on the reply path, and only the reply update below
                 ' uses it.
-                conversation_id = GlobalVariables.get_comment_id(body)
+                comment_id = GlobalVariables.get_comment_id(body)
             Else
-                subject = subject
                 Dim subject_prefix As Object = splitted_subject(0)
             End If
 
@@ -171,10 +168,10 @@ Partial Public Class Ribbon1
             Dim reader = New System.IO.StreamReader(stream)
             Dim response_cont = reader.ReadToEnd()
             responses.Close()
-            Dim current_country_list = JsonConvert.DeserializeObject(response_cont)
+            Dim conversation_search_result = JsonConvert.DeserializeObject(response_cont)
             ' totalCount decides the path: above zero updates the first matching conversation,
             ' zero creates a new one.
-            Dim con_total As Object = current_country_list("data")("totalCount")
+            Dim con_total As Object = conversation_search_result("data")("totalCount")
             Dim client_status As String = regs.FormRegion3.ComboBox1.Text
             Dim opportunity_status As String = regs.FormRegion3.ComboBox2.Text
             Dim pipeline_storage As String = regs.FormRegion3.ComboBox3.Text
@@ -195,7 +192,7 @@ Partial Public Class Ribbon1
             Dim url1 As String = ""
             Dim update As Integer = 0
             If con_total > 0 Then
-                Dim conv_id = current_country_list("data")("items")(0)("id")
+                Dim conv_id = conversation_search_result("data")("items")(0)("id")
                 Dim existing_client_id As Object
                 Dim existing_opportunity_id As Object
                 If client_status <> "Not Accessible" Then
@@ -220,9 +217,9 @@ Partial Public Class Ribbon1
                 If splitted_subject(0) = "RE" Then
                     url1 = My.Settings.ServerUrl & "/app/index.php/api/Conversation/api/CustomUpdate/"
                     If regs.FormRegion3.CheckBox1.Checked = True Then
-                        post = "data[0][id]=" & conv_id & "&data[0][modelRelations][comments][0][action]=add&data[0][modelRelations][comments][0][modelId]=" & conversation_id & "&data[0][modelRelations][comments][0][modelClassName]=Comment&data[0][pipelineStorage]=" & FormValue(pipeline_storage) & "&data[0][salesTerritory]=" & FormValue(sales_territory) & "&data[0][timeframe]=" & FormValue(timeframe) & "&data[0][modelRelations][conversationItems][0][action]=add&data[0][modelRelations][conversationItems][0][modelId]=" & account_id & "&data[0][modelRelations][conversationItems][0][modelClassName]=Account&data[0][modelRelations][conversationItems][1][action]=add&data[0][modelRelations][conversationItems][1][modelId]=" & opportunities_id & "&data[0][modelRelations][conversationItems][1][modelClassName]=Opportunity"
+                        post = "data[0][id]=" & conv_id & "&data[0][modelRelations][comments][0][action]=add&data[0][modelRelations][comments][0][modelId]=" & comment_id & "&data[0][modelRelations][comments][0][modelClassName]=Comment&data[0][pipelineStorage]=" & FormValue(pipeline_storage) & "&data[0][salesTerritory]=" & FormValue(sales_territory) & "&data[0][timeframe]=" & FormValue(timeframe) & "&data[0][modelRelations][conversationItems][0][action]=add&data[0][modelRelations][conversationItems][0][modelId]=" & account_id & "&data[0][modelRelations][conversationItems][0][modelClassName]=Account&data[0][modelRelations][conversationItems][1][action]=add&data[0][modelRelations][conversationItems][1][modelId]=" & opportunities_id & "&data[0][modelRelations][conversationItems][1][modelClassName]=Opportunity"
                     Else
-                        post = "data[0][id]=" & conv_id & "&data[0][modelRelations][comments][0][action]=add&data[0][modelRelations][comments][0][modelId]=" & conversation_id & "&data[0][modelRelations][comments][0][modelClassName]=Comment&data[0][pipelineStorage]=" & FormValue(pipeline_storage) & "&data[0][salesTerritory]=" & FormValue(sales_territory) & "&data[0][timeframe]=" & FormValue(timeframe) & ""
+                        post = "data[0][id]=" & conv_id & "&data[0][modelRelations][comments][0][action]=add&data[0][modelRelations][comments][0][modelId]=" & comment_id & "&data[0][modelRelations][comments][0][modelClassName]=Comment&data[0][pipelineStorage]=" & FormValue(pipeline_storage) & "&data[0][salesTerritory]=" & FormValue(sales_territory) & "&data[0][timeframe]=" & FormValue(timeframe) & ""
                     End If
                     FormRegion3.create_outlook_email_in_mavincrm_as_onversation_with_attachment(session_id, token, post, url1, update)
                 ElseIf Not existing_client_id = "" Then
@@ -300,11 +297,11 @@ Partial Public Class Ribbon1
                     Dim reader1 = New System.IO.StreamReader(stream1)
                     Dim response_cont1 = reader1.ReadToEnd()
                     responses2.Close()
-                    Dim current_country_list1 = JsonConvert.DeserializeObject(response_cont1)
+                    Dim user_search_result = JsonConvert.DeserializeObject(response_cont1)
                     ' Users who match are added only as participants and never appear in the
                     ' contacted string.
-                    If current_country_list1("data")("users").count > 0 Then
-                        Dim user_id = current_country_list1("data")("users")(0)("id")
+                    If user_search_result("data")("users").count > 0 Then
+                        Dim user_id = user_search_result("data")("users")(0)("id")
                         Dim post4 As String = "data[id]=" & user_id & "&data[con_id]=" & cur_id
                         Dim headers8 = New WebHeaderCollection()
                         headers8.Clear()
@@ -345,21 +342,21 @@ Partial Public Class Ribbon1
                         Using sr As New StreamReader(request_response_c.GetResponseStream())
                             request_reader = sr.ReadToEnd()
                         End Using
-                        Dim current_country_list2 = JsonConvert.DeserializeObject(request_reader)
-                        Dim count = current_country_list2("data")("totalCount")
+                        Dim contact_search_result = JsonConvert.DeserializeObject(request_reader)
+                        Dim count = contact_search_result("data")("totalCount")
                         If count > 0 Then
 
-                            Dim firstname As Object = current_country_list2("data")("items")(0)("firstName")
-                            Dim lastname As Object = current_country_list2("data")("items")(0)("lastName")
-                            Dim user_id As Object = current_country_list2("data")("items")(0)("id")
+                            Dim firstname As Object = contact_search_result("data")("items")(0)("firstName")
+                            Dim lastname As Object = contact_search_result("data")("items")(0)("lastName")
+                            Dim contact_id As Object = contact_search_result("data")("items")(0)("id")
                             ' Entries take the form first*last*id and are separated by ";". For
                             ' example, two contacts give "Ann*Lee*12;Bo*Ng*40". A recipient with
                             ' no contact match is added as its bare address.
-                            Dim email_string As Object = firstname & "*" & lastname & "*" & user_id
+                            Dim contact_entry As Object = firstname & "*" & lastname & "*" & contact_id
                             If emailstring = "" Then
-                                emailstring = email_string
+                                emailstring = contact_entry
                             Else
-                                emailstring = emailstring & ";" & email_string
+                                emailstring = emailstring & ";" & contact_entry
                             End If
                         Else
                             If emailstring = "" Then
@@ -437,8 +434,8 @@ Partial Public Class Ribbon1
     ''' </summary>
     Private Sub Button1_Click(sender As Object, e As RibbonControlEventArgs) Handles Button1.Click
 
-        Dim br As Boolean = ThisAddIn.CheckForInternetConnection()
-        If br = True Then
+        Dim connected As Boolean = ThisAddIn.CheckForInternetConnection()
+        If connected = True Then
 
             Access_Form_Regions_ByInspector()
         Else
