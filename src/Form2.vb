@@ -41,7 +41,7 @@ Public Class Form2
             addIn.get_mavincrm_contacts_create(session_id, token)
             My.Settings.LastSyncTime = Now
         ElseIf sender Is Button3 Then
-            If CheckBox1.Checked Then addIn.Acess_category_meetings(session_id, token) Else addIn.AccessItemsCalendaer(session_id, token)
+            If CheckBox1.Checked Then addIn.Acess_category_meetings(session_id, token) Else addIn.AccessItemsCalendar(session_id, token)
             addIn.get_mavincrm_meetings(session_id, token)
             addIn.get_mavincrm_meetings_create(session_id, token)
             My.Settings.LastappointmentSync = Now

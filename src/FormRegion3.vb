@@ -447,7 +447,7 @@ Partial Public Class FormRegion3
                         "1][modelId]=" & opportunity_d & "&data[0][modelRelations][conversationItems][1][modelCla" +
                         "ssName]=Opportunity"
                         sUrl_conversation = My.Settings.ServerUrl & "/app/index.php/api/Conversation/api/CustomUpdate/"
-                        create_outlook_email_in_mavincrm_as_onversation_delete(session_id, token, postData_conversation, sUrl_conversation, counter_insert)
+                        create_outlook_email_in_mavincrm_as_conversation_delete(session_id, token, postData_conversation, sUrl_conversation, counter_insert)
 
                         postData_conversation = "data[0][id]=" & id_delete & "&data[0][pipelineStorage]=" & FormValue(pipelineStorage) & "&data[0][salesTerritory]=" & FormValue(salesTerritory) & "&data[0][timeframe]=" & FormValue(timeframe) &
                         "&data[0][modelRelations][conversationItems][0][action]=add" &
@@ -458,7 +458,7 @@ Partial Public Class FormRegion3
                        "&data[0][modelRelations][conversationItems][1][modelClassName]=Opportunity"
                         sUrl_conversation = My.Settings.ServerUrl & "/app/index.php/api/Conversation/api/CustomUpdate/"
 
-                        create_outlook_email_in_mavincrm_as_onversation_with_attachment(session_id, token, postData_conversation, sUrl_conversation, counter_insert)
+                        create_outlook_email_in_mavincrm_as_conversation_with_attachment(session_id, token, postData_conversation, sUrl_conversation, counter_insert)
 
                     Else
                         ' For a new conversation, the body becomes the description, and the id
@@ -472,7 +472,7 @@ Partial Public Class FormRegion3
                        "&data[0][modelRelations][conversationItems][1][modelId]=" & opportunity_id &
                        "&data[0][modelRelations][conversationItems][1][modelClassName]=Opportunity"
 
-                        Dim inserted_id = create_outlook_email_in_mavincrm_as_onversation_new(session_id, token, postData_conversation, sUrl_conversation, counter_insert)
+                        Dim inserted_id = create_outlook_email_in_mavincrm_as_conversation_new(session_id, token, postData_conversation, sUrl_conversation, counter_insert)
 
                         ' Attachments are linked only for a new conversation, with one
                         ' CustomUpdate per file.
@@ -487,7 +487,7 @@ Partial Public Class FormRegion3
                             attachment.SaveAsFile(toSavePath & "\" & fname)
                             Dim attachmentname As String = attachment.DisplayName
 
-                            Dim fileid = ThisAddIn.form_uplaod_crm(toSavePath, fname)
+                            Dim fileid = ThisAddIn.form_upload_crm(toSavePath, fname)
 
                             sUrl_conversation = My.Settings.ServerUrl & "/app/index.php/api/Conversation/api/CustomUpdate/"
                             postData_conversation = "data[0][id]=" & inserted_id & "&data[0][modelRelations]" +
@@ -495,7 +495,7 @@ Partial Public Class FormRegion3
                         "&data[0][modelRelations][files][0][modelClassName]=FileModel"
 
 
-                            create_outlook_email_in_mavincrm_as_onversation_with_attachment(session_id, token, postData_conversation, sUrl_conversation, counter_insert)
+                            create_outlook_email_in_mavincrm_as_conversation_with_attachment(session_id, token, postData_conversation, sUrl_conversation, counter_insert)
 
                         Next
                         ' The closing post below goes to the new conversation itself, so it neither
@@ -506,7 +506,7 @@ Partial Public Class FormRegion3
                     End If
                     ' Runs on both paths after the branch above. It posts the last body to the
                     ' last URL again and then shows "Conversation updated".
-                    create_outlook_email_in_mavincrm_as_onversation(session_id, token, postData_conversation, sUrl_conversation, counter_insert)
+                    create_outlook_email_in_mavincrm_as_conversation(session_id, token, postData_conversation, sUrl_conversation, counter_insert)
                 End If
                 OutlookItem = Nothing
 
@@ -526,7 +526,7 @@ Partial Public Class FormRegion3
     ''' The session and token arguments are overwritten with the global values, so callers' values
     ''' have no effect. Returns an empty string; the response is closed unread.
     ''' </summary>
-    Public Shared Function create_outlook_email_in_mavincrm_as_onversation(ByVal session_id As String, ByVal token As String, ByVal postData_create As String, ByVal sUrl_create As String, ByVal counter_insert As String)
+    Public Shared Function create_outlook_email_in_mavincrm_as_conversation(ByVal session_id As String, ByVal token As String, ByVal postData_create As String, ByVal sUrl_create As String, ByVal counter_insert As String)
 
         session_id = GlobalVariables.session_id
         token = GlobalVariables.token
@@ -556,7 +556,7 @@ Partial Public Class FormRegion3
     ''' Posts and returns data.id of the created record. GetResponse throws a WebException on an
     ''' error status, so nothing is returned in that case.
     ''' </summary>
-    Public Shared Function create_outlook_email_in_mavincrm_as_onversation_new(ByVal session_id As String, ByVal token As String, ByVal postData_create As String, ByVal sUrl_create As String, ByVal counter_insert As String)
+    Public Shared Function create_outlook_email_in_mavincrm_as_conversation_new(ByVal session_id As String, ByVal token As String, ByVal postData_create As String, ByVal sUrl_create As String, ByVal counter_insert As String)
 
         session_id = GlobalVariables.session_id
         token = GlobalVariables.token
@@ -594,7 +594,7 @@ Partial Public Class FormRegion3
     ''' <summary>
     ''' Posts a removal body; nothing from the response is used.
     ''' </summary>
-    Public Shared Sub create_outlook_email_in_mavincrm_as_onversation_delete(ByVal session_id As String, ByVal token As String, ByVal postData_create As String, ByVal sUrl_create As String, ByVal counter_insert As String)
+    Public Shared Sub create_outlook_email_in_mavincrm_as_conversation_delete(ByVal session_id As String, ByVal token As String, ByVal postData_create As String, ByVal sUrl_create As String, ByVal counter_insert As String)
 
         session_id = GlobalVariables.session_id
         token = GlobalVariables.token
@@ -626,7 +626,7 @@ Partial Public Class FormRegion3
     ''' Posts and reads the whole response, which is discarded. A failing status throws from
     ''' GetResponse.
     ''' </summary>
-    Public Shared Sub create_outlook_email_in_mavincrm_as_onversation_with_attachment(ByVal session_id As String, ByVal token As String, ByVal postData_create As String, ByVal sUrl_create As String, ByVal counter_insert As String)
+    Public Shared Sub create_outlook_email_in_mavincrm_as_conversation_with_attachment(ByVal session_id As String, ByVal token As String, ByVal postData_create As String, ByVal sUrl_create As String, ByVal counter_insert As String)
         session_id = GlobalVariables.session_id
         token = GlobalVariables.token
 

@@ -210,7 +210,7 @@ Partial Public Class Ribbon1
                     post1 = "data[0][id]=" & conv_id & "&data[0][modelRelations][conversationItems][0][action]=remove&data[0][modelRelations][conversationItems][0][modelId]=" & existing_client_id & "&data[0][modelRelations][conversationItems][0][modelClassName]=Account&data[0][modelRelations][conversationItems][1][action]=remove&data[0][modelRelations][conversationItems][1][modelId]=" & existing_opportunity_id & "&data[0][modelRelations][conversationItems][1][modelClassName]=Opportunity"
                     url1 = My.Settings.ServerUrl & "/app/index.php/api/Conversation/api/CustomUpdate/"
                     post = "data[0][id]=" & conv_id & "&data[0][description]=" & FormValue(body) & "&data[0][pipelineStorage]=" & FormValue(pipeline_storage) & "&data[0][salesTerritory]=" & FormValue(sales_territory) & "&data[0][timeframe]=" & FormValue(timeframe) & "&data[0][modelRelations][conversationItems][0][action]=add&data[0][modelRelations][conversationItems][0][modelId]=" & account_id & "&data[0][modelRelations][conversationItems][0][modelClassName]=Account&data[0][modelRelations][conversationItems][1][action]=add&data[0][modelRelations][conversationItems][1][modelId]=" & opportunities_id & "&data[0][modelRelations][conversationItems][1][modelClassName]=Opportunity"
-                    FormRegion3.create_outlook_email_in_mavincrm_as_onversation_delete(session_id, token, post1, url1, update)
+                    FormRegion3.create_outlook_email_in_mavincrm_as_conversation_delete(session_id, token, post1, url1, update)
                 End If
                 ' A reply attaches the comment found from the body to the existing conversation.
                 ' With the checkbox on, it also links the chosen account and opportunity again.
@@ -221,10 +221,10 @@ Partial Public Class Ribbon1
                     Else
                         post = "data[0][id]=" & conv_id & "&data[0][modelRelations][comments][0][action]=add&data[0][modelRelations][comments][0][modelId]=" & comment_id & "&data[0][modelRelations][comments][0][modelClassName]=Comment&data[0][pipelineStorage]=" & FormValue(pipeline_storage) & "&data[0][salesTerritory]=" & FormValue(sales_territory) & "&data[0][timeframe]=" & FormValue(timeframe) & ""
                     End If
-                    FormRegion3.create_outlook_email_in_mavincrm_as_onversation_with_attachment(session_id, token, post, url1, update)
+                    FormRegion3.create_outlook_email_in_mavincrm_as_conversation_with_attachment(session_id, token, post, url1, update)
                 ElseIf Not existing_client_id = "" Then
                     ' A new mail with a stored subject sends the update built beside the removal above.
-                    FormRegion3.create_outlook_email_in_mavincrm_as_onversation_with_attachment(session_id, token, post, url1, update)
+                    FormRegion3.create_outlook_email_in_mavincrm_as_conversation_with_attachment(session_id, token, post, url1, update)
                 End If
                 For Each file As Object In objMsg.Attachments
                     ' Every attachment uses the same fixed folder, which is created on first use.
@@ -237,12 +237,12 @@ Partial Public Class Ribbon1
                     ' report.pdf" is looked up as "Q1report.pdf".
                     filename = filename.Replace(" ", "")
                     Dim displayname As Object = file.DisplayName
-                    Dim file_id As Object = ThisAddIn.form_uplaod_crm(folder_path_attachments, filename)
+                    Dim file_id As Object = ThisAddIn.form_upload_crm(folder_path_attachments, filename)
                     url1 = My.Settings.ServerUrl & "/app/index.php/api/Conversation/api/CustomUpdate/"
                     ' Each attachment is linked with its own update request, so a conversation
                     ' with three files gets three calls.
                     post = "data[0][id]=" & conv_id & "&data[0][modelRelations][files][0][action]=add&data[0][modelRelations][files][0][modelId]=" & file_id & "&data[0][modelRelations][files][0][modelClassName]=FileModel"
-                    FormRegion3.create_outlook_email_in_mavincrm_as_onversation_with_attachment(session_id, token, post, url1, update)
+                    FormRegion3.create_outlook_email_in_mavincrm_as_conversation_with_attachment(session_id, token, post, url1, update)
 
                 Next
             Else
@@ -267,7 +267,7 @@ Partial Public Class Ribbon1
 
                 ' cur_id is the new conversation's id. Every participant, contacted and file
                 ' request below depends on it.
-                Dim cur_id = FormRegion3.create_outlook_email_in_mavincrm_as_onversation_new(session_id, token, post, url1, update)
+                Dim cur_id = FormRegion3.create_outlook_email_in_mavincrm_as_conversation_new(session_id, token, post, url1, update)
                 ' Each recipient is looked up first as a CRM user. A matching user is added as a
                 ' participant. Otherwise the contacts are searched and the result goes into the
                 ' contacted string.
@@ -371,7 +371,7 @@ Partial Public Class Ribbon1
                 ' Writes the contacted string built in the loop onto the newly created
                 ' conversation.
                 post = "data[0][id]=" & cur_id & "&data[0][contacted]=" & FormValue(emailstring) & ""
-                FormRegion3.create_outlook_email_in_mavincrm_as_onversation_with_attachment(session_id, token, post, url1, update)
+                FormRegion3.create_outlook_email_in_mavincrm_as_conversation_with_attachment(session_id, token, post, url1, update)
                 Dim ccstring As Object
                 Dim bccstring As Object
 
@@ -394,11 +394,11 @@ Partial Public Class Ribbon1
                     End If
                     uploaded_file_name = file.FileName
                     post_crm_file_name = file.DisplayName
-                    attach_file_id = ThisAddIn.form_uplaod_crm(folder_path_attachments, uploaded_file_name)
+                    attach_file_id = ThisAddIn.form_upload_crm(folder_path_attachments, uploaded_file_name)
                     url1 = My.Settings.ServerUrl & "/app/index.php/api/Conversation/api/CustomUpdate/"
                     ' Each file update also resends the contacted string along with the file link.
                     post = "data[0][id]=" & cur_id & "&data[0][modelRelations][files][0][action]=add&data[0][modelRelations][files][0][modelId]=" & attach_file_id & "&data[0][modelRelations][files][0][modelClassName]=FileModel&data[0][contacted]=" & FormValue(emailstring) & ""
-                    FormRegion3.create_outlook_email_in_mavincrm_as_onversation_with_attachment(session_id, token, post, url1, update)
+                    FormRegion3.create_outlook_email_in_mavincrm_as_conversation_with_attachment(session_id, token, post, url1, update)
                 Next
             End If
         Else

@@ -157,7 +157,7 @@ Partial Public NotInheritable Class ThisAddIn
 
     End Sub
 
-    Public Sub FindMeeitngEmailByName(ByVal name As String, ByVal description As String, ByVal location As String, ByVal startDateTime As String, ByVal endDateTime As String, ByVal contact_attendees As String)
+    Public Sub FindMeetingEmailByName(ByVal name As String, ByVal description As String, ByVal location As String, ByVal startDateTime As String, ByVal endDateTime As String, ByVal contact_attendees As String)
         Dim appt As Outlook.AppointmentItem
         Dim [NameSpace] As Outlook.NameSpace = Application.GetNamespace("MAPI")
         Dim calFolder As Outlook.MAPIFolder = [NameSpace].GetDefaultFolder(Outlook.OlDefaultFolders.olFolderCalendar)
@@ -188,7 +188,7 @@ Partial Public NotInheritable Class ThisAddIn
     ''' A meeting is created only when no calendar item has this subject. An existing one is left
     ''' unchanged.
     ''' </summary>
-    Public Sub FindMeeitngEmailByName_create(ByVal name As String, ByVal description As String, ByVal location As String, ByVal startDateTime As String, ByVal endDateTime As String, ByVal contact_attendees As String)
+    Public Sub FindMeetingEmailByName_create(ByVal name As String, ByVal description As String, ByVal location As String, ByVal startDateTime As String, ByVal endDateTime As String, ByVal contact_attendees As String)
         Dim appt As Outlook.AppointmentItem
         Dim [NameSpace] As Outlook.NameSpace = Application.GetNamespace("MAPI")
         Dim calFolder As Outlook.MAPIFolder = [NameSpace].GetDefaultFolder(Outlook.OlDefaultFolders.olFolderCalendar)

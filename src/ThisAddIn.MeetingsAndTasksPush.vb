@@ -13,7 +13,7 @@ Partial Public NotInheritable Class ThisAddIn
     ''' CRM meetings by subject. It then sends at most one create request and one update request for
     ''' the whole batch.
     ''' </summary>
-    Sub AccessItemsCalendaer(session_id As String, ByRef token As String)
+    Sub AccessItemsCalendar(session_id As String, ByRef token As String)
 
         Dim oCal As Microsoft.Office.Interop.Outlook.MAPIFolder = Me.Application.ActiveExplorer.Session.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderCalendar)
         frm2.Label8.Text = ""

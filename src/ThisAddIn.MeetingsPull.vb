@@ -108,7 +108,7 @@ Partial Public NotInheritable Class ThisAddIn
 
                     End If
                 End If
-                FindMeeitngEmailByName(meeting_title, meeting_description, meeting_location, startDateTimeStr, enddateTimeStr, attendeesUserName)
+                FindMeetingEmailByName(meeting_title, meeting_description, meeting_location, startDateTimeStr, enddateTimeStr, attendeesUserName)
 
             Next
 

@@ -285,7 +285,7 @@ OlCategoryColor.olCategoryColorDarkPurple, OlCategoryShortcutKey.olCategoryShort
     ''' Uploads one file as multipart/form-data and returns the "id" from the JSON reply. filename
     ''' is ByRef, so the caller's variable also loses its spaces.
     ''' </summary>
-    Public Shared Function form_uplaod_crm(ByRef path As String, ByRef filename As String)
+    Public Shared Function form_upload_crm(ByRef path As String, ByRef filename As String)
         filename = filename.Replace(" ", "")
         Dim filepath As String = path & "\" & filename
 
@@ -357,7 +357,7 @@ OlCategoryColor.olCategoryColorDarkPurple, OlCategoryShortcutKey.olCategoryShort
         obj = JsonConvert.DeserializeObject(responseText)
 
         ' Throws or yields Nothing when the reply has no "id".
-        form_uplaod_crm = obj("id")
+        form_upload_crm = obj("id")
 
     End Function
 

@@ -291,7 +291,7 @@ Partial Public Class ThisAddIn
                     End If
                 End If
             End If
-            FindMeeitngEmailByName_create(Name, description, location, start, End_date, attendees)
+            FindMeetingEmailByName_create(Name, description, location, start, End_date, attendees)
 
 
         Next
