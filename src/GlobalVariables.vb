@@ -604,7 +604,7 @@ Public Class GlobalVariables
         Return builder.ToString()
     End Function
 
-    Public Overloads Shared Sub create_email_archiving(ByVal recipie As Object, ByVal mailBody As String, ByVal mailSubject As String, ByVal sender_email_address As String, ByVal mailattachemnts As Object)
+    Public Overloads Shared Sub create_email_archiving(ByVal recipients As Object, ByVal mailBody As String, ByVal mailSubject As String, ByVal sender_email_address As String, ByVal mailattachemnts As Object)
         Dim bytes As Byte()
         Dim recipientCount = 0
         Dim recpLists As String = ""
@@ -613,7 +613,7 @@ Public Class GlobalVariables
         Dim Tostack_email As Object
         Dim Ccstack_email As Object
         Dim Bccstack_email As Object
-        For Each r In recipie
+        For Each r In recipients
             recipient_email = r.Address
             type = r.Type
 

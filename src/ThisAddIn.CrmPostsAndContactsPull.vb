@@ -445,11 +445,11 @@ Partial Public NotInheritable Class ThisAddIn
 
         ' The result is used late-bound, so the chained indexers below rely on Option Strict being
         ' off.
-        Dim objbuskout = Newtonsoft.Json.JsonConvert.DeserializeObject(apidataResponse)
+        Dim contactsResult = Newtonsoft.Json.JsonConvert.DeserializeObject(apidataResponse)
         Dim cnt
         ' totalCount counts every match on the server, not just this page, so it can exceed the
         ' number of items returned.
-        cnt = objbuskout("data")("totalCount")
+        cnt = contactsResult("data")("totalCount")
         If cnt > 0 Then
             Dim firstName As String
             Dim lastName As String
@@ -478,27 +478,27 @@ Partial Public NotInheritable Class ThisAddIn
 
                 ' primaryEmail, primaryAddress and title are nested objects, read by path: one that
                 ' is missing or null gives empty values.
-                email1address = objbuskout("data")("items")(i).SelectToken("primaryEmail.emailAddress") & ""
+                email1address = contactsResult("data")("items")(i).SelectToken("primaryEmail.emailAddress") & ""
 
-                firstName = objbuskout("data")("items")(i)("firstName").ToString()
-                lastName = objbuskout("data")("items")(i)("lastName").ToString()
+                firstName = contactsResult("data")("items")(i)("firstName").ToString()
+                lastName = contactsResult("data")("items")(i)("lastName").ToString()
 
-                MobileTelephoneNumber = objbuskout("data")("items")(i)("mobilePhone").ToString()
-                BusinessTelephoneNumber = objbuskout("data")("items")(i)("officePhone").ToString()
+                MobileTelephoneNumber = contactsResult("data")("items")(i)("mobilePhone").ToString()
+                BusinessTelephoneNumber = contactsResult("data")("items")(i)("officePhone").ToString()
 
-                MailingAddressStreet = objbuskout("data")("items")(i).SelectToken("primaryAddress.street1") & ""
-                MailingAddressCity = objbuskout("data")("items")(i).SelectToken("primaryAddress.city") & ""
-                MailingAddressState = objbuskout("data")("items")(i).SelectToken("primaryAddress.state") & ""
+                MailingAddressStreet = contactsResult("data")("items")(i).SelectToken("primaryAddress.street1") & ""
+                MailingAddressCity = contactsResult("data")("items")(i).SelectToken("primaryAddress.city") & ""
+                MailingAddressState = contactsResult("data")("items")(i).SelectToken("primaryAddress.state") & ""
 
-                CompanyName = objbuskout("data")("items")(i)("companyName").ToString()
-                WebPage = objbuskout("data")("items")(i)("website").ToString()
-                HomeFaxNumber = objbuskout("data")("items")(i)("officeFax").ToString()
-                MailingAddressPostalCode = objbuskout("data")("items")(i).SelectToken("primaryAddress.postalCode") & ""
-                MailingAddressCountry = objbuskout("data")("items")(i).SelectToken("primaryAddress.country") & ""
+                CompanyName = contactsResult("data")("items")(i)("companyName").ToString()
+                WebPage = contactsResult("data")("items")(i)("website").ToString()
+                HomeFaxNumber = contactsResult("data")("items")(i)("officeFax").ToString()
+                MailingAddressPostalCode = contactsResult("data")("items")(i).SelectToken("primaryAddress.postalCode") & ""
+                MailingAddressCountry = contactsResult("data")("items")(i).SelectToken("primaryAddress.country") & ""
                 ' The title is taken from its "value" member, not read as a plain string.
-                Title = objbuskout("data")("items")(i).SelectToken("title.value") & ""
-                Body = objbuskout("data")("items")(i)("description").ToString()
-                JobTitle = objbuskout("data")("items")(i)("jobTitle").ToString()
+                Title = contactsResult("data")("items")(i).SelectToken("title.value") & ""
+                Body = contactsResult("data")("items")(i)("description").ToString()
+                JobTitle = contactsResult("data")("items")(i)("jobTitle").ToString()
 
                 '***search contact in outlook by email address and update it
                 FindContactEmailByName(firstName, lastName, email1address, MobileTelephoneNumber, BusinessTelephoneNumber, MailingAddressStreet, MailingAddressCity, MailingAddressState, CompanyName, WebPage, HomeFaxNumber, MailingAddressPostalCode, MailingAddressCountry, Title, Body, JobTitle)
