@@ -323,18 +323,18 @@ Partial Public NotInheritable Class ThisAddIn
 
             ' item.Status is Outlook's OlTaskStatus, 0 to 4. Any other value leaves status_Value
             ' as it was for the previous task, because it is declared outside the loop.
-            If item_status = 0 Then
+            If item_status = Outlook.OlTaskStatus.olTaskNotStarted Then
 
                 status_Value = "1"
-            ElseIf item_status = 1 Then
+            ElseIf item_status = Outlook.OlTaskStatus.olTaskInProgress Then
 
                 status_Value = "2"
-            ElseIf item_status = 2 Then
+            ElseIf item_status = Outlook.OlTaskStatus.olTaskComplete Then
                 status_Value = "5"
 
-            ElseIf item_status = 3 Then
+            ElseIf item_status = Outlook.OlTaskStatus.olTaskWaiting Then
                 status_Value = "3"
-            ElseIf item_status = 4 Then
+            ElseIf item_status = Outlook.OlTaskStatus.olTaskDeferred Then
                 status_Value = "4"
             End If
             counter = counter + 1

@@ -73,15 +73,15 @@ Partial Public NotInheritable Class ThisAddIn
             ' Maps the Outlook task status (0 not started to 4 deferred) to the CRM status code.
             ' There is no Case Else, so any other value reuses the previous task's code.
             Select Case taskstatus
-                Case 0
+                Case Outlook.OlTaskStatus.olTaskNotStarted
                     update_status = "1"
-                Case 1
+                Case Outlook.OlTaskStatus.olTaskInProgress
                     update_status = "2"
-                Case 2
+                Case Outlook.OlTaskStatus.olTaskComplete
                     update_status = "5"
-                Case 3
+                Case Outlook.OlTaskStatus.olTaskWaiting
                     update_status = "3"
-                Case 4
+                Case Outlook.OlTaskStatus.olTaskDeferred
                     update_status = "4"
             End Select
 
