@@ -456,33 +456,33 @@ Partial Public NotInheritable Class ThisAddIn
         myWebHeaderCollection1.Add("ZURMO_API_REQUEST_TYPE: REST")
 
 
-        Dim oRequest_update As HttpWebRequest = DirectCast(WebRequest.Create(sUrl_create), HttpWebRequest)
+        Dim oRequest_create As HttpWebRequest = DirectCast(WebRequest.Create(sUrl_create), HttpWebRequest)
         'Attach the Header collection to request object
-        oRequest_update.Headers = myWebHeaderCollection1
+        oRequest_create.Headers = myWebHeaderCollection1
         'specify method GET , POST
-        oRequest_update.Method = "POST"
+        oRequest_create.Method = "POST"
         'specify the type of data in ACCEPT header. Not mandatory though for JSON
 
-        oRequest_update.Accept = "application/json"
-        Dim oEncoding_update As Encoding = Encoding.UTF8()
-        Dim byteData_update = oEncoding_update.GetBytes(postData_create)
-        oRequest_update.ContentType = "application/x-www-form-urlencoded"
+        oRequest_create.Accept = "application/json"
+        Dim oEncoding_create As Encoding = Encoding.UTF8()
+        Dim byteData_create = oEncoding_create.GetBytes(postData_create)
+        oRequest_create.ContentType = "application/x-www-form-urlencoded"
         ' ContentLength is the UTF-8 byte count, not the character count, so non-ASCII text still
         ' gets the right length.
-        oRequest_update.ContentLength = byteData_update.Length
-        Dim oRequestStream_update As Stream = oRequest_update.GetRequestStream
-        oRequestStream_update.Write(byteData_update, 0, byteData_update.Length)
+        oRequest_create.ContentLength = byteData_create.Length
+        Dim oRequestStream_create As Stream = oRequest_create.GetRequestStream
+        oRequestStream_create.Write(byteData_create, 0, byteData_create.Length)
         ' The request stream has to be closed before GetResponse, or the body is not complete.
-        oRequestStream_update.Close()
+        oRequestStream_create.Close()
         ' GetResponse throws WebException on an HTTP error status. Nothing here catches it, so it
         ' reaches the caller.
-        Dim oResponse_update As WebResponse = oRequest_update.GetResponse
-        oRequestStream_update = oResponse_update.GetResponseStream()
-        Dim oReader_update As New StreamReader(oRequestStream_update)
-        Dim responseText_update As String = oReader_update.ReadToEnd
-        oReader_update.Close()
-        oRequestStream_update.Close()
-        oResponse_update.Close()
+        Dim oResponse_create As WebResponse = oRequest_create.GetResponse
+        oRequestStream_create = oResponse_create.GetResponseStream()
+        Dim oReader_create As New StreamReader(oRequestStream_create)
+        Dim responseText_create As String = oReader_create.ReadToEnd
+        oReader_create.Close()
+        oRequestStream_create.Close()
+        oResponse_create.Close()
 
     End Sub
 
